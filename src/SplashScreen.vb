@@ -1,0 +1,6 @@
+''' <summary>
+''' Layout, image and text come only from the designer file.
+''' </summary>
+Public Class SplashScreen
+
+End Class
