@@ -7,4 +7,18 @@ Public Class WarningForm
         'Event for loading dialog
         Me.BtnCancel.Focus()
     End Sub
+
+    ''' <summary>
+    ''' The rows that name the selected disk.
+    ''' </summary>
+    Friend Function GetListViewParams() As ListView
+        Return Me.ListViewParams
+    End Function
+
+    ''' <summary>
+    ''' The volumes that lie on the selected disk.
+    ''' </summary>
+    Friend Function GetListViewVolumes() As ListView
+        Return Me.ListViewVolumes
+    End Function
 End Class

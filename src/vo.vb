@@ -315,6 +315,7 @@ End Module
 
 Module ViewHelpers
     Friend Sub WriteLog(text As String, value As Object)
+        ErrorReporter.LogFormat("{0} {1}", text, value)
     End Sub
 
     Friend Sub AttachItem(item As ListViewItem, view As ListView, key As String)

@@ -43,6 +43,24 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("\\.\PhysicalDrive{0}")>  _
+        Public ReadOnly Property DevicePath() As String
+            Get
+                Return CType(Me("DevicePath"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("\\.\{0}:")>  _
+        Public ReadOnly Property VolumePath() As String
+            Get
+                Return CType(Me("VolumePath"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
