@@ -27,7 +27,7 @@ Friend Module SurfaceScanner
     Friend _writeTestPattern As Boolean
 
     Private Const TestPattern As Byte = &HA5
-    ' Cells are written in pieces of at most this many blocks, so Stop is seen soon on large disks.
+    ' Cells of large disks are written in pieces of at most this many blocks, so buffers stay small.
     Private Const BlocksPerWrite As Long = 2048
 
     Private scanThread As Thread
@@ -45,7 +45,7 @@ Friend Module SurfaceScanner
     End Sub
 
     ''' <summary>
-    ''' The pass stops after its current write.
+    ''' The pass stops once the cell it is writing is done.
     ''' </summary>
     Friend Sub StopScan()
         stopRequested = True
@@ -95,7 +95,6 @@ Friend Module SurfaceScanner
                     ok = ok AndAlso device.ReadBlocks(start, data) AndAlso InteropUtilities.BufferMatchesNative(data)
                 End If
                 start += count
-                If stopRequested Then Exit Do
             Loop
 
             If Not ok Then
@@ -126,7 +125,8 @@ Friend Module SurfaceScanner
         If stopped Then
             SetProgress(String.Format("Stopped after {0}", InteropUtilities.FormatFileSize(done * 512)))
         Else
-            SetProgress(String.Format("Done: {0} written", InteropUtilities.FormatFileSize(done * 512)))
+            SetProgress(String.Format("Done: {0}, {1} bad cells", InteropUtilities.FormatFileSize(done * 512),
+                _cells.Count(Function(state) state = CellState.Bad)))
         End If
     End Sub
 
