@@ -156,8 +156,8 @@ Friend Module SettingsStore
     ''' <remarks></remarks>
     Friend Sub Initialize()
 
-        _stores.Add(StoreScope.Machine, New SortedList)
-        _stores.Add(StoreScope.User, New SortedList)
+        _stores(StoreScope.Machine) = New SortedList
+        _stores(StoreScope.User) = New SortedList
 
         ' Only read storage if the portable profile is not enabled.
         For Each s As String In Environment.GetCommandLineArgs()
