@@ -75,7 +75,10 @@ Public Class FormatJobTests
                 window.BtnStart.PerformClick()
                 Assert.True(PumpUntil(Function() captions.Contains("Yeah !")))
                 Assert.True(ReadImage(disk).All(Function(b) b = 0))
+                ' A disk of fewer than 10000 blocks gets one cell a block.
+                Assert.Equal(2048, SurfaceScanner._cells.Length)
                 Assert.True(SurfaceScanner._cells.All(Function(c) c = SurfaceScanner.CellState.Verified))
+                Assert.Equal("Done: 1024 KiB, 0 bad cells", window.LabelStatus.Text)
                 Assert.True(window.BtnStart.Enabled)
                 Assert.False(window.BtnStop.Enabled)
             End Using

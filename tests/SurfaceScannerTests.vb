@@ -29,20 +29,6 @@ Public Class SurfaceScannerTests
     End Function
 
     <Fact>
-    Public Sub PassZeroesTheDiskAndVerifiesEveryCell()
-        Using images As New TestImages
-            Dim file As String = images.Write("disk0.img", 64, &H5A)
-            Dim device As DataStream.BlockDevice = RunPass(False)
-
-            Assert.True(SurfaceScanner.IsScanFinished())
-            Assert.Equal(64, SurfaceScanner._cells.Length)
-            Assert.All(SurfaceScanner._cells, Sub(c) Assert.Equal(SurfaceScanner.CellState.Verified, c))
-            Assert.Equal("Done: 32 KiB, 0 bad cells", ProgressText())
-            Assert.All(ReadImage(device, file), Sub(b) Assert.Equal(CByte(0), b))
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub StopLeavesAZeroedHeadAndAnUntouchedTail()
         Using images As New TestImages
             Dim file As String = images.Write("disk0.img", 40000, &H5A)
