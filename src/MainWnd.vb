@@ -201,12 +201,13 @@ Public Class MainWnd
     End Sub
 
     Private Sub MakeSureWeHaveAnImage()
+        ' 32bpp: Mono's PictureBox draws nothing for a 24bpp image as large as the box.
         If (Me.DiskMap.Image Is Nothing) Then
-            Me.DiskMap.Image = New Bitmap(DiskMap.Width, DiskMap.Height, Imaging.PixelFormat.Format24bppRgb)
+            Me.DiskMap.Image = New Bitmap(DiskMap.Width, DiskMap.Height, Imaging.PixelFormat.Format32bppRgb)
         End If
         If (DiskMap.Width > 0 AndAlso DiskMap.Height > 0 AndAlso
             (Not Me.DiskMap.Image.Width = DiskMap.Width Or Not Me.DiskMap.Image.Height = DiskMap.Height)) Then
-            Me.DiskMap.Image = New Bitmap(DiskMap.Width, DiskMap.Height, Imaging.PixelFormat.Format24bppRgb)
+            Me.DiskMap.Image = New Bitmap(DiskMap.Width, DiskMap.Height, Imaging.PixelFormat.Format32bppRgb)
         End If
     End Sub
 
