@@ -366,7 +366,7 @@ Friend Module InteropUtilities
             Else
                 Dim hours As Double = CLng(minutes) \ 60
                 minutes = minutes Mod 60
-                Return String.Format("~{0:f0} hour{0:f1} minutes{1}", hours, minutes)
+                Return String.Format("~{0:f0} hour {1:f1} minutes", hours, minutes)
             End If
         End If
 

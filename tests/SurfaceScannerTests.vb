@@ -41,6 +41,8 @@ Public Class SurfaceScannerTests
             Assert.All(cells.Take(stopped), Sub(c) Assert.Equal(SurfaceScanner.CellState.Verified, c))
             Assert.All(cells.Skip(stopped), Sub(c) Assert.Equal(SurfaceScanner.CellState.Unknown, c))
             Assert.StartsWith("Stopped after ", ProgressText())
+            ' The time left in the running text, once an hour or more is left.
+            Assert.Equal("~1 hour 30.0 minutes", InteropUtilities.FormatMinutesSeconds(5400))
 
             ' 4 blocks a cell: the cells done are zero, the block after them and the last still hold the fill.
             Dim data As Byte() = ReadImage(device, file)
