@@ -83,7 +83,13 @@ Friend Module DataStream
         End Function
 
         Friend Sub ReadStructure(ByVal offset As Integer, ByVal length As Integer, ByVal target As Object)
-            InteropUtilities.FillStructureFromBytes(xd, CUInt(offset), CUInt(length), target)
+            Try
+                InteropUtilities.FillStructureFromBytes(xd, CUInt(offset), CUInt(length), target)
+            Catch ex As ArgumentException
+                ' Mono reads text fields as UTF-8 and throws on other bytes. Such bytes hold no
+                ' record: zero bytes clear every field so that the caller's checks reject it.
+                InteropUtilities.FillStructureFromBytes(New Byte(length - 1) {}, 0UI, CUInt(length), target)
+            End Try
         End Sub
     End Class
 

@@ -157,6 +157,22 @@ Public Class PartitionScanTests
     End Sub
 
     <Fact>
+    Public Sub BootCodeThatIsNoTextStopsNeitherTheAppleNorTheDynamicDiskScan()
+        Using img As New TestImages
+            Dim disk As String = img.Write("boot.img", 4096)
+            Dim code() As Byte = Enumerable.Range(0, 440).Select(Function(i) CByte(i And 255)).ToArray()
+            img.Poke("boot.img", 0, code)
+            Table(img, "boot.img", 0, {7, 2048, 1024})
+            Apple(img, "boot.img", 1024, "T", "DATA", 64, 1000)
+            ' A record after it in the same block whose title is no text is rejected whole.
+            Apple(img, "boot.img", 1280, "T", "LEFT", 64, 100)
+            img.Poke("boot.img", 1280 + 16, {&HFF})
+            Assert.Equal({"64+1000 T" & ResourceStrings.GetString(-6205714) & "DATA ApplePartition"}, Show(ScanModule.ScanFileEntries(Sources(disk))))
+            Assert.Empty(RecordParser.CollectRecords(Sources(disk), Nothing))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GptEntriesWithUnknownTypesGiveNothing()
         ' The known type GUIDs are hidden texts, so every entry is rejected with the stand-in.
         Using img As New TestImages
