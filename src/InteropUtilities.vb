@@ -131,10 +131,10 @@ Friend Module InteropUtilities
 
         Dim size As Integer = Marshal.SizeOf(target)
         Dim data(size - 1) As Byte
-        stream.Read(data, 0, size)
+        Dim count As Integer = stream.Read(data, 0, size)
         FillStructureFromBytes(data, 0, CUInt(size), target)
 
-        Return False
+        Return count = size
 
     End Function
 
@@ -342,7 +342,7 @@ Friend Module InteropUtilities
         ElseIf age.TotalDays > 3 Then
             Dim days As Integer = CInt(Math.Floor(age.TotalDays))
             Return days.ToString & " days"
-        ElseIf age.TotalDays = 1 Then
+        ElseIf age.TotalDays >= 1 Then
             Return CInt(Math.Floor(age.TotalDays)).ToString & " day"
         ElseIf age.TotalHours > 1 Then
             Return age.TotalHours.ToString("0.0") & " hours"
@@ -364,7 +364,7 @@ Friend Module InteropUtilities
             If minutes < 60 Then
                 Return String.Format("~{0:f1} minutes", minutes)
             Else
-                Dim hours As Double = CLng(minutes) \ 60
+                Dim hours As Double = Math.Floor(minutes / 60)
                 minutes = minutes Mod 60
                 Return String.Format("~{0:f0} hour {1:f1} minutes", hours, minutes)
             End If
@@ -497,6 +497,7 @@ Friend Module InteropUtilities
         End If
 
         fadingForms.Add5(form)
+        AddHandler form.Disposed, Sub() fadingForms.Remove(form)
 
     End Sub
 
@@ -934,7 +935,9 @@ Friend Module InteropUtilities
         End Function
 
         Friend Sub SetItem(ByVal index As Integer, ByVal value As T)
-            items.Keys(index) = value
+            ' Keys are read-only: the item goes and the value takes its own sorted place.
+            items.RemoveAt(index)
+            Add4(value)
         End Sub
 
         Friend Sub Remove(ByVal item As T)

@@ -374,8 +374,8 @@ Module LayoutParser
 						mapstring)
 				End If
 
-				' A limit that is 0 or absent takes the full size of the referenced source.
-				If limit = 0 Then limit = m.Capacity
+				' A limit that is 0 or absent takes the rest of the referenced source after start.
+				If limit = 0 Then limit = m.Capacity - start
 
 				newitem = New LeafSpan(start, limit, m, String.Empty)
 			Case ResourceStrings.rt(-6197964)
@@ -2138,7 +2138,7 @@ Module LayoutParser
 
 					For Each key As Integer In _slots.Keys
 						Dim first As Integer = 0
-						While first < GetCount()
+						While first + width <= GetCount()
 							Dim found As Boolean = False
 							Dim i As Integer
 							For i = first To first + width - 1

@@ -72,6 +72,8 @@ Public Class MainWnd
             maxlen = Math.Max(maxlen, len)
         Next
         ComboDisks.Width = maxlen + 50
+        g.Dispose()
+        bmp.Dispose()
 
         SplashTimer.Enabled() = True
 
@@ -207,6 +209,7 @@ Public Class MainWnd
         End If
         If (DiskMap.Width > 0 AndAlso DiskMap.Height > 0 AndAlso
             (Not Me.DiskMap.Image.Width = DiskMap.Width Or Not Me.DiskMap.Image.Height = DiskMap.Height)) Then
+            Me.DiskMap.Image.Dispose()
             Me.DiskMap.Image = New Bitmap(DiskMap.Width, DiskMap.Height, Imaging.PixelFormat.Format32bppRgb)
         End If
     End Sub
@@ -277,6 +280,9 @@ Public Class MainWnd
         Next
 
         Graph.Dispose()
+        For Each brush As TextureBrush In TextureBrushes
+            brush.Dispose()
+        Next
 
         DiskMap.Image = CurrentBitmap
     End Sub

@@ -68,6 +68,7 @@ Module MemoryCache
             Catch ex As System.Exception
                ' Any failure adding an owner turns caching off for the rest of the run.
                disabled = True
+               keyQueue.Clear()
                blocksByOwner.Clear()
                Return
             End Try

@@ -41,15 +41,18 @@ End Module
 Module SingleInstanceGuard
     Dim myMutex As Mutex
     Dim myMutexWasCreated As Boolean
-    Friend Sub AcquireInstanceLock()
+    Friend Function AcquireInstanceLock() As Boolean
         Call ErrorReporter.LogEntry()
         Try
             myMutex = New Mutex(True, "LowLevelFormat", myMutexWasCreated)
         Catch ex As Exception
             Call ErrorReporter.LogExceptionA(ex)
         End Try
+        ' Another copy holds the mutex: this one opens nothing and does not start.
+        If myMutex IsNot Nothing AndAlso Not myMutexWasCreated Then Return False
         Call DataStream.Open()
-    End Sub
+        Return True
+    End Function
     Friend Sub ReleaseInstanceLock()
         Call DataStream.Close()
     End Sub

@@ -127,7 +127,7 @@ Friend Module SettingsStore
     Private Sub LoadStore(ByVal scope As StoreScope, ByVal path As String)
 
         Try
-            Dim binForm As New BinaryFormatter()
+            Dim binForm As New BinaryFormatter() With {.Binder = New StoreBinder()}
 
             Dim fileStream As New FileStream(path, FileMode.Open)
             Dim memStream As New MemoryStream()
@@ -149,6 +149,21 @@ Friend Module SettingsStore
         End Try
 
     End Sub
+
+    ''' <summary>
+    ''' A store file holds a SortedList of plain values; a file naming any other type is refused.
+    ''' </summary>
+    ''' <remarks></remarks>
+    Private NotInheritable Class StoreBinder
+        Inherits System.Runtime.Serialization.SerializationBinder
+
+        Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+            For Each known As Type In {GetType(SortedList), GetType(Collections.Comparer), GetType(Globalization.CompareInfo)}
+                If known.FullName = typeName Then Return known
+            Next
+            Throw New System.Runtime.Serialization.SerializationException(typeName)
+        End Function
+    End Class
 
     ''' <summary>
     ''' Initialize storage.
@@ -213,6 +228,9 @@ Friend Module SettingsStore
     ''' </summary>
     ''' <remarks></remarks>
     Friend Sub SaveAll()
+
+        ' The portable profile never read the stored files, so it leaves them as they are.
+        If _portable Then Return
 
         SyncLock _lock
             SaveStore(StoreScope.User, Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) + ResourceStrings.GetString(-6207598))

@@ -4,8 +4,8 @@ Public Class WarningForm
     ''' BtnOk has TabIndex 0; focusing Cancel keeps Enter from confirming.
     ''' </summary>
     Private Sub WarningForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        'Event for loading dialog
-        Me.BtnCancel.Focus()
+        'Event for loading dialog; the form is not visible yet, so Focus would do nothing
+        Me.BtnCancel.Select()
     End Sub
 
     ''' <summary>

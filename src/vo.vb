@@ -124,9 +124,9 @@ Module ScanModule
                             label = ResourceStrings.GetString(-6198787)
                         Case &HFD
                             ' 0xFD entries are also collected into dynamicEntries, which is the
-                            ' caller's specialEntries list.
+                            ' caller's specialEntries list, and are labelled by their type number.
                             dynamicEntries.Add(New LayoutParser.LeafSpan(blockIndex + .PartitionStart, .PartitionLength, source, String.Empty))
-                            label = String.Empty
+                            label = String.Format(ResourceStrings.GetString(-6199260), .PartitionType)
                         Case &H42                                       ''dynamic disk
                             label = ResourceStrings.GetString(-6198803)
                         Case &HEE

@@ -61,9 +61,9 @@ Public Class LayoutParserTests
             Assert.Equal(24L, Assert.IsType(Of MirroredSet)(Load(images, E(-6200432, A(-6200146, 2), Kids(f, 0, 8, 16, 24)))).Capacity)
             Assert.Equal(24L, Assert.IsType(Of ParityGroup)(Load(images, E(-6200444, A(-6200146, 2), Kids(f, 0, 8, 16, 24, 32)))).Capacity)
             Assert.Equal(12L, Assert.IsType(Of NearPromiseSet)(Load(images, E(-6200710, A(-6200146, 2) & A(-6199483, ResourceStrings.rt(-6199368)), Kids(f, 0, 8, 16)))).Capacity)
-            ' A LeafSpan without length takes the whole image; its start shifts the reads.
+            ' A LeafSpan without length takes the image from its start on; the start shifts the reads.
             Dim leaf As TreeNode = Load(images, "<" & ResourceStrings.rt(-6200912) & A(-6200923, f) & A(-6200934, 5) & "/>")
-            Assert.Equal(64L, Assert.IsType(Of LeafSpan)(leaf).Capacity)
+            Assert.Equal(59L, Assert.IsType(Of LeafSpan)(leaf).Capacity)
             Assert.Equal(7, Read(leaf, 2))
             ' Every kind name of a StripeSet; without map rows it has no capacity.
             Dim names As New Dictionary(Of Integer, CI) From {{-6201091, CI.MIRROR}, {-6197097, CI.RAID0}, {-6201104, CI.RAID5}, {-6199623, CI.RAID6}}

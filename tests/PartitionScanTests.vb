@@ -86,7 +86,8 @@ Public Class PartitionScanTests
             Table(img, "disk0.img", 0, {&HFD, 100, 200}, {5, 1000, 2000})
             Table(img, "disk0.img", 1000, {&HFD, 63, 300})
             Dim special As New List(Of DataStream.DataSource)
-            Assert.Equal({"100+200  MbrPartition", "1063+300  MbrPartition"}, Mbr(disk, special))
+            Dim label As String = " " & String.Format(ResourceStrings.GetString(-6199260), CByte(&HFD)) & " MbrPartition"
+            Assert.Equal({"100+200" & label, "1063+300" & label}, Mbr(disk, special))
             Assert.Equal({"100+200  None", "1063+300  None"}, Show(special))
         End Using
     End Sub

@@ -175,11 +175,46 @@ Public Class SmallPartsTests
             Assert.Equal("fast", GetValue("Mode", StoreScope.User))
             Assert.Equal(7, GetValue("Mode", StoreScope.Machine))
             Assert.Null(GetValue("other", StoreScope.User))
+
+            ' A file holding a type other than the list and its plain values is not read at all.
+            SetValue("Mode", StoreScope.Machine, New Version(1, 2))
+            SaveAll()
+            SettingsStore.Initialize()
+            Assert.Null(GetValue("Mode", StoreScope.Machine))
+            Assert.Equal("fast", GetValue("Mode", StoreScope.User))
         Finally
             For Each file As String In files
                 IO.File.Delete(file)
             Next
         End Try
+    End Sub
+
+    <Runtime.InteropServices.StructLayout(Runtime.InteropServices.LayoutKind.Sequential, Pack:=1)>
+    Private NotInheritable Class Pair
+        Friend First As Integer
+        Friend Second As Integer
+    End Class
+
+    <Fact>
+    Public Sub ReadStructureFromStreamSaysWhetherTheWholeStructureWasRead()
+        Dim target As New Pair
+        Using stream As New MemoryStream(New Byte() {1, 0, 0, 0, 2, 0, 0, 0, 3, 0})
+            Assert.True(InteropUtilities.ReadStructureFromStream(stream, target))
+            Assert.Equal(2, target.Second)
+            Assert.False(InteropUtilities.ReadStructureFromStream(stream, target))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SortedCollectionSetItemReplacesTheItemInOrder()
+        Dim items As New InteropUtilities.SortedCollection(Of Integer)
+        For Each item As Integer In {30, 10, 20}
+            items.Add4(item)
+        Next
+        items.SetItem(0, 25)
+        Dim copy(items.Count() - 1) As Integer
+        items.CopyTo(copy, 0)
+        Assert.Equal({20, 25, 30}, copy)
     End Sub
 
     <Fact>

@@ -21,4 +21,13 @@ Public Class StartTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SecondCopyDoesNotStartWhileTheFirstHoldsTheLock()
+        Using first As New Threading.Mutex(False, "LowLevelFormat")
+            InteropUtilities.Initialized = False
+            Assert.False(SingleInstanceGuard.AcquireInstanceLock())
+            Assert.False(InteropUtilities.Initialized)
+        End Using
+    End Sub
+
 End Class

@@ -26,7 +26,8 @@ Namespace My
         End Sub
 
         Private Sub MyApplication_Startup(ByVal sender As Object, ByVal e As Global.Microsoft.VisualBasic.ApplicationServices.StartupEventArgs) Handles Me.Startup
-            SingleInstanceGuard.AcquireInstanceLock()
+            e.Cancel = Not SingleInstanceGuard.AcquireInstanceLock()
+            If e.Cancel Then Return
             InteropUtilities.RunSelfTests()
         End Sub
 
