@@ -29,14 +29,12 @@ Friend Module DataStream
     ''' <summary>
     ''' One shared empty block; a failed read leaves it in the caller's argument.
     ''' </summary>
-    Friend ReadOnly tz As New DataBlock
-    Friend ReadOnly EmptyBlock As DataBlock = tz
+    Friend ReadOnly EmptyBlock As New DataBlock
 
     ''' <summary>
     ''' One shared source with no data.
     ''' </summary>
-    Friend ReadOnly tx As New MissingNode
-    Friend ReadOnly NullSource As MissingNode = tx
+    Friend ReadOnly NullSource As New MissingNode
 
     ' Every file opened by a source, so that Close can release them all.
     Private openFiles As New List(Of FileStream)
@@ -70,21 +68,21 @@ Friend Module DataStream
     End Class
 
     Friend NotInheritable Class DataBlock
-        Friend xd(511) As Byte
+        Private _data(511) As Byte
 
         Friend ReadOnly Property Data As Byte()
             Get
-                Return xd
+                Return _data
             End Get
         End Property
 
         Friend Function GetByte(ByVal index As Integer) As Byte
-            Return xd(index)
+            Return _data(index)
         End Function
 
         Friend Sub ReadStructure(ByVal offset As Integer, ByVal length As Integer, ByVal target As Object)
             Try
-                InteropUtilities.FillStructureFromBytes(xd, CUInt(offset), CUInt(length), target)
+                InteropUtilities.FillStructureFromBytes(_data, CUInt(offset), CUInt(length), target)
             Catch ex As ArgumentException
                 ' Mono reads text fields as UTF-8 and throws on other bytes. Such bytes hold no
                 ' record: zero bytes clear every field so that the caller's checks reject it.
@@ -99,7 +97,7 @@ Friend Module DataStream
         ''' <summary>
         ''' The caption, shown instead of RenderText when set.
         ''' </summary>
-        Protected xl As String = String.Empty
+        Protected _caption As String = String.Empty
         Private _kind As EntryKind = EntryKind.None
         Friend LogicalStart As Long
         Friend LogicalSize As Long
@@ -129,8 +127,8 @@ Friend Module DataStream
             Return GetName
         End Function
 
-        Friend Function va() As String
-            If xl <> String.Empty Then Return xl
+        Friend Function DisplayText() As String
+            If _caption <> String.Empty Then Return _caption
             Return RenderText()
         End Function
 
@@ -138,38 +136,19 @@ Friend Module DataStream
             Return GetName
         End Function
 
-        ''' <summary>
-        ''' The text LeafSpan writes beside the source's name.
-        ''' </summary>
-        Friend Function ye() As String
-            Return GetSummary
+        Friend Function GetCaption() As String
+            Return _caption
         End Function
-
-        Friend Function xx() As String
-            Return xl
-        End Function
-
-        Friend Sub xy(ByVal text As String)
-            xl = text
-        End Sub
 
         Friend Sub SetCaption(ByVal text As String)
-            xy(text)
-        End Sub
-
-        Friend Sub SetLabel(ByVal text As String)
-            xy(text)
-        End Sub
-
-        Friend Sub vd(ByVal kind As EntryKind)
-            _kind = kind
+            _caption = text
         End Sub
 
         Friend Sub SetKind(ByVal kind As EntryKind)
-            vd(kind)
+            _kind = kind
         End Sub
 
-        Friend Function xt() As Long
+        Friend Function SizeInBytes() As Long
             Return Capacity * 512
         End Function
 
@@ -177,9 +156,12 @@ Friend Module DataStream
             Return 512
         End Function
 
+        ''' <summary>
+        ''' The text LeafSpan writes beside the source's name.
+        ''' </summary>
         Friend Overridable ReadOnly Property GetSummary As String
             Get
-                Return InteropUtilities.FormatFileSize(xt())
+                Return InteropUtilities.FormatFileSize(SizeInBytes())
             End Get
         End Property
 
@@ -209,7 +191,7 @@ Friend Module DataStream
         End Property
 
         Friend Overrides Function TryGetBlock(ByVal acc As Long, ByRef block As DataBlock) As Boolean
-            block = tz
+            block = EmptyBlock
             Return False
         End Function
 
@@ -273,13 +255,13 @@ Friend Module DataStream
         End Function
 
         Friend Overrides Function TryGetBlock(ByVal acc As Long, ByRef block As DataBlock) As Boolean
-            block = tz
+            block = EmptyBlock
             If acc < 0 OrElse acc >= Capacity Then Return False
             If MemoryCache.TryGet(Me, acc, block) Then Return True
 
             Dim read As New DataBlock
-            If Not ReadBlocks(acc, read.xd) Then
-                block = tz
+            If Not ReadBlocks(acc, read.Data) Then
+                block = EmptyBlock
                 Return False
             End If
             MemoryCache.Add(Me, acc, read)
@@ -376,7 +358,7 @@ Friend Module DataStream
         End Function
 
         Private Function DiskSignature() As UInteger
-            Dim block As DataBlock = tz
+            Dim block As DataBlock = EmptyBlock
             If Not TryGetBlock(0, block) Then Return 0
             Return BitConverter.ToUInt32(block.Data, 440)
         End Function
@@ -436,7 +418,7 @@ Friend Module DataStream
         ''' </summary>
         Friend ReadOnly Property VolumeScheme As String
             Get
-                Dim boot As DataBlock = tz
+                Dim boot As DataBlock = EmptyBlock
                 If Not TryGetBlock(0, boot) Then Return "RAW"
                 If InteropUtilities.BytesToStringRange(boot.Data, 3, 4) = "NTFS" Then Return "NTFS"
                 If InteropUtilities.BytesToStringRange(boot.Data, 3, 5) = "EXFAT" Then Return "exFAT"
@@ -451,7 +433,7 @@ Friend Module DataStream
         ''' volume's first block. Throws when no listed disk does.
         ''' </summary>
         Friend Function getDisk() As BlockDevice
-            Dim first As DataBlock = tz
+            Dim first As DataBlock = EmptyBlock
             If TryGetBlock(0, first) Then
                 For Each entry As DataSource In EntryCatalog.Entries
                     Dim disk As BlockDevice = TryCast(entry, BlockDevice)
@@ -461,7 +443,7 @@ Friend Module DataStream
                     Dim partitions As List(Of DataSource) = ScanModule.ScanAllPartitions(sources, special, True)
                     partitions.AddRange(ScanModule.ScanEntries(sources, special))
                     For Each partition As DataSource In partitions
-                        Dim start As DataBlock = tz
+                        Dim start As DataBlock = EmptyBlock
                         If partition.Capacity = Capacity AndAlso partition.TryGetBlock(0, start) AndAlso
                             start.Data.SequenceEqual(first.Data) Then Return disk
                     Next

@@ -301,10 +301,10 @@ Module DiskImageScanner
                 ' A zero length means each member is taken whole, from offset 0 to its capacity.
                 If Not (position = 0) Then
                     ior.AddChild(New LayoutParser.LeafSpan(IOTypingDictionary(key)(k)._startOffset, position, IOTypingDictionary(key)(k)._source, String.Format(ResourceStrings.rt(-6194940), k)))
-                    ErrorReporter.ami(ResourceStrings.rt(-6194839), k, position, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.va(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    ErrorReporter.ami(ResourceStrings.rt(-6194839), k, position, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 Else
                     ior.AddChild(New LayoutParser.LeafSpan(0, IOTypingDictionary(key)(k)._source.Capacity(), IOTypingDictionary(key)(k)._source, String.Format(ResourceStrings.rt(-6194940), k)))
-                    ErrorReporter.ami(ResourceStrings.rt(-6194758), k, IOTypingDictionary(key)(k)._source.Capacity(), 0, IOTypingDictionary(key)(k)._source.va(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    ErrorReporter.ami(ResourceStrings.rt(-6194758), k, IOTypingDictionary(key)(k)._source.Capacity(), 0, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 End If
             Else
                 ' A single missing member discards the whole array here, unlike the builders that
@@ -340,7 +340,7 @@ Module DiskImageScanner
             Else
                 ' The placeholder keeps child k at member index k. It is counted in
                 ' ReservedAccessData, which the caller reports.
-                ior.AddChild(New LayoutParser.LeafSpan(0, position, DataStream.tx, ResourceStrings.rt(-6194722)))
+                ior.AddChild(New LayoutParser.LeafSpan(0, position, DataStream.NullSource, ResourceStrings.rt(-6194722)))
                 ReservedAccessData += 1
             End If
         Next
@@ -366,9 +366,9 @@ Module DiskImageScanner
         For k As Integer = 0 To Files.Values(0)._blockCount - 1
             If Files.ContainsKey(k) Then
                 ior.AddChild(New LayoutParser.LeafSpan(IOTypingDictionary(key)(k)._startOffset, position, IOTypingDictionary(key)(k)._source, ResourceStrings.rt(-6194750) & k))
-                ErrorReporter.ami(ResourceStrings.rt(-6195158), k, position, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.va(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                ErrorReporter.ami(ResourceStrings.rt(-6195158), k, position, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
             Else
-                ior.AddChild(New LayoutParser.LeafSpan(0, position, DataStream.tx, ResourceStrings.rt(-6195073)))
+                ior.AddChild(New LayoutParser.LeafSpan(0, position, DataStream.NullSource, ResourceStrings.rt(-6195073)))
                 ReservedAccessData += 1
                 ErrorReporter.ami(ResourceStrings.rt(-6195104), k, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             End If
@@ -396,10 +396,10 @@ Module DiskImageScanner
 
                 If position <> 0 Then
                     ior.AddChild(New LayoutParser.LeafSpan(IOTypingDictionary(key)(k)._startOffset, pp, IOTypingDictionary(key)(k)._source, ResourceStrings.rt(-6195012) & k))
-                    ErrorReporter.ami(ResourceStrings.rt(-6194839), k, pp, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.va(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    ErrorReporter.ami(ResourceStrings.rt(-6194839), k, pp, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 Else
                     ior.AddChild(New LayoutParser.LeafSpan(0, pp, IOTypingDictionary(key)(k)._source, ResourceStrings.rt(-6195012) & k))
-                    ErrorReporter.ami(ResourceStrings.rt(-6194758), k, pp, 0, IOTypingDictionary(key)(k)._source.va(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    ErrorReporter.ami(ResourceStrings.rt(-6194758), k, pp, 0, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 End If
             Else
                 AllFound = True
@@ -439,7 +439,7 @@ Module DiskImageScanner
                     ErrorReporter.ami(ResourceStrings.rt(-6194758), k, IOTypingDictionary(key)(k)._source.Capacity(), 0, IOTypingDictionary(key)(k)._source.GetName(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 End If
             Else
-                ior.AddChild(New LayoutParser.LeafSpan(0, position, DataStream.tx, ResourceStrings.rt(-6194395)))
+                ior.AddChild(New LayoutParser.LeafSpan(0, position, DataStream.NullSource, ResourceStrings.rt(-6194395)))
                 ErrorReporter.ami(ResourceStrings.rt(-6195104), k, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 ReservedAccessData += 1
             End If
@@ -451,7 +451,7 @@ Module DiskImageScanner
     Friend Function ScanDiscImage(ByVal log As List(Of DataStream.DataSource), ByVal extraSources As List(Of DataStream.DataSource), ByVal reporter As ScanModule.LogHandler) As List(Of DataStream.DataSource)
         Dim MapData As New List(Of DataStream.DataSource)
         Dim bytes As Byte() = New Byte(4095) {}
-        Dim sec As DataStream.DataBlock = DataStream.tz
+        Dim sec As DataStream.DataBlock = DataStream.EmptyBlock
         IOTypingDictionary.Clear()
 
         Dim q As New Queue(Of DataStream.DataSource)
@@ -483,7 +483,7 @@ Module DiskImageScanner
                     If d.TryGetBlock(xno, sec) Then
                         ' Only the first sector's signature is checked; the next seven sectors are
                         ' copied without a check of their own.
-                        Dim sig As UInteger = BitConverter.ToUInt32(sec.xd, 0)
+                        Dim sig As UInteger = BitConverter.ToUInt32(sec.Data, 0)
                         If sig <> 2838187772UI Then
                             Continue For
                         End If
@@ -495,7 +495,7 @@ Module DiskImageScanner
                             If Not d.TryGetBlock(xno + i, sec) Then
                                 Continue For
                             End If
-                            Array.Copy(sec.xd, 0L, bytes, i * 512L, 512L)
+                            Array.Copy(sec.Data, 0L, bytes, i * 512L, 512L)
                         Next
                         ' Both parsers see every candidate buffer. They share the signature but
                         ' require different versions (1, or 0 with revision 90), so at most one of
@@ -577,8 +577,8 @@ Module DiskImageScanner
                     End If
                 End If
 
-                dr.xy(DataRunDetails)
-                dr.vd(DataStream.EntryKind.Composite)
+                dr.SetCaption(DataRunDetails)
+                dr.SetKind(DataStream.EntryKind.Composite)
                 ' DirectCast throws InvalidCastException if the node does not derive from
                 ' DataSource.
                 MapData.Add(DirectCast(dr, DataStream.DataSource))

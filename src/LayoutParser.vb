@@ -98,14 +98,14 @@ Module LayoutParser
 	End Function
 
 	''' <summary>
-	''' An empty reference returns DataStream.tx. The long form passes everything after its
+	''' An empty reference returns DataStream.NullSource. The long form passes everything after its
 	''' 17-character prefix to BlockDevice. The short form reads the character at index 4 and needs
 	''' index 5, so a short string throws IndexOutOfRangeException.
 	''' </summary>
 	Friend Function ParseReference(ByVal mapstring As String) As DataStream.DataSource
 		Dim t As DataStream.DataSource = Nothing
 		If mapstring = String.Empty Then
-			Return DataStream.tx
+			Return DataStream.NullSource
 		ElseIf Left(mapstring, 4) = ResourceStrings.rt(-6208997) Then
 			If IsLongForm(mapstring) = True Then
 				t = New DataStream.BlockDevice( _
@@ -553,7 +553,7 @@ Module LayoutParser
 
 			If TryGetCached(acc, outbuf) Then Return True
 
-			outbuf = DataStream.tz
+			outbuf = DataStream.EmptyBlock
 
 			Return False
 		End Function
@@ -585,7 +585,7 @@ Module LayoutParser
 			Optional ByVal period As Long = 1, _
 			Optional ByVal t As String = "")
 
-			xl = t
+			_caption = t
 
 			If limit <= 0 Then limit = 1
 
@@ -638,7 +638,7 @@ Module LayoutParser
 
 		Friend Overrides Function TryGetBlock(ByVal acc As Long, ByRef outbuf As DataStream.DataBlock) As Boolean
 			If TryGetCached(acc, outbuf) Then Return True
-			outbuf = DataStream.tz
+			outbuf = DataStream.EmptyBlock
 			If acc < 0 Then Return False
 			If acc >= Capacity Then Return False
 
@@ -692,7 +692,7 @@ Module LayoutParser
 			Dim mint(_children.Count - 1) As DataStream.DataBlock
 
 			For i = LBound(mint) To UBound(mint)
-				mint(i) = DataStream.tz
+				mint(i) = DataStream.EmptyBlock
 			Next
 
 			' Every other member, the parity member included, must read successfully. A second
@@ -709,8 +709,8 @@ Module LayoutParser
 			For i = 0 To _children.Count - 1
 				Dim s As Integer
 				For s = 0 To 511
-					outbuf.xd(s) = _
-						outbuf.xd(s) Xor mint(i).xd(s)
+					outbuf.Data(s) = _
+						outbuf.Data(s) Xor mint(i).Data(s)
 				Next
 			Next
 
@@ -886,7 +886,7 @@ Module LayoutParser
 		Friend Overrides Function TryGetBlock(ByVal acc As Long, ByRef outbuf As DataStream.DataBlock) As Boolean
 
 			If TryGetCached(acc, outbuf) Then Return True
-			outbuf = DataStream.tz
+			outbuf = DataStream.EmptyBlock
 
 			If acc < 0 Then Return False
 			If acc >= Capacity Then Return False
@@ -988,7 +988,7 @@ Module LayoutParser
 
 		Public Sub New(Optional ByVal t As String = "")
 			_label = ResourceStrings.rt(-6200849)
-			xl = t
+			_caption = t
 		End Sub
 
 		Friend Overrides ReadOnly Property Capacity As Long
@@ -1014,7 +1014,7 @@ Module LayoutParser
 				Return True
 			End If
 
-			outbuf = DataStream.tz
+			outbuf = DataStream.EmptyBlock
 
 			If acc < 0 Then Return False
 
@@ -1039,8 +1039,8 @@ Module LayoutParser
 		End Sub
 
 		Friend Overrides Function Describe() As String
-			Return CStr(IIf(xx() <> String.Empty, _
-				xx() & ResourceStrings.rt(-6205714), _
+			Return CStr(IIf(GetCaption() <> String.Empty, _
+				GetCaption() & ResourceStrings.rt(-6205714), _
 				String.Empty)) & ResourceStrings.rt(-6200873) & _
 				_children.Count & ResourceStrings.rt(-6200886)
 		End Function
@@ -1054,7 +1054,7 @@ Module LayoutParser
 
 		Public Sub New(Optional ByVal t As String = "")
 			_label = ResourceStrings.rt(-6200234)
-			xl = t
+			_caption = t
 		End Sub
 
 		Friend Overrides ReadOnly Property Capacity As Long
@@ -1078,7 +1078,7 @@ Module LayoutParser
 			If TryGetCached(acc, outbuf) Then
 				Return True
 			End If
-			outbuf = DataStream.tz
+			outbuf = DataStream.EmptyBlock
 
 			If acc < 0 Then Return False
 			If acc >= Capacity Then Return False
@@ -1200,7 +1200,7 @@ Module LayoutParser
 
 		Friend Overrides Function TryGetBlock(ByVal acc As Long, ByRef outbuf As DataStream.DataBlock) As Boolean
 			If TryGetCached(acc, outbuf) Then Return True
-			outbuf = DataStream.tz
+			outbuf = DataStream.EmptyBlock
 			If acc < 0 Then Return False
 			' With exactly two children Capacity is 0, so this check returns before the divisions
 			' by pc - 2 below.
@@ -1275,7 +1275,7 @@ Module LayoutParser
 			Dim mint(_children.Count - 1) As DataStream.DataBlock
 
 			For i = LBound(mint) To UBound(mint)
-				mint(i) = DataStream.tz
+				mint(i) = DataStream.EmptyBlock
 			Next
 
 			' The rebuild XORs every member except the target and one parity slot. It therefore
@@ -1299,8 +1299,8 @@ Module LayoutParser
 			For i = 0 To _children.Count - 1
 				Dim s As Integer
 				For s = 0 To 511
-					outbuf.xd(s) = _
-						outbuf.xd(s) Xor mint(i).xd(s)
+					outbuf.Data(s) = _
+						outbuf.Data(s) Xor mint(i).Data(s)
 				Next
 			Next
 
@@ -1378,7 +1378,7 @@ Module LayoutParser
 		Friend Overrides Function RenderText() As String
 			Dim sb As New System.Text.StringBuilder()
 			For Each child As DataStream.DataSource In _children
-				sb.Append(child.va())
+				sb.Append(child.DisplayText())
 				sb.Append(" "c)
 			Next
 			Return sb.ToString().Trim()
@@ -1393,7 +1393,7 @@ Module LayoutParser
 			If Not _cache.ContainsKey(acc) Then Return False
 
 			ErrorReporter.ami(ResourceStrings.rt(-6200313), acc, _
-				ErrorReporter.amn(_cache(acc).xd))
+				ErrorReporter.amn(_cache(acc).Data))
 			outbuf = _cache(acc)
 			Return True
 		End Function
@@ -1484,11 +1484,11 @@ Module LayoutParser
 			_start = start
 			_length = length
 			_inner = inner
-			xl = t
+			_caption = t
 		End Sub
 
 		Friend Overrides Function RenderText() As String
-			Return _inner.va()
+			Return _inner.DisplayText()
 		End Function
 
 		Friend Overrides ReadOnly Property Capacity As Long
@@ -1503,7 +1503,7 @@ Module LayoutParser
 		''' </summary>
 		Friend Overrides Function TryGetBlock(ByVal acc As Long, ByRef outbuf As DataStream.DataBlock) As Boolean
 			If TryGetCached(acc, outbuf) Then Return True
-			outbuf = DataStream.tz
+			outbuf = DataStream.EmptyBlock
 			If acc < 0 Then Return False
 			If acc >= Capacity Then Return False
 			If _inner Is Nothing Then Return False
@@ -1545,7 +1545,7 @@ Module LayoutParser
 			x.WriteEndAttribute()
 
 			x.WriteStartAttribute(ResourceStrings.rt(-6200836))
-			x.WriteValue(_inner.ye())
+			x.WriteValue(_inner.GetSummary)
 			x.WriteEndAttribute()
 
 			x.WriteEndElement()
@@ -1593,7 +1593,7 @@ Module LayoutParser
 			Optional ByVal t As String = "Unknown")
 			_channels = ArrayChildren
 			_kind = RaidType
-			xl = t
+			_caption = t
 		End Sub
 
 		Friend Function GetCount() As Integer
@@ -1775,7 +1775,7 @@ Module LayoutParser
 				Return String.Format( _
 					ResourceStrings.rt(-6201278), _
 					InteropUtilities.FormatFileSize(GetRecoverableSize() * 512), _
-					InteropUtilities.FormatFileSize(xt()))
+					InteropUtilities.FormatFileSize(SizeInBytes()))
 			End Get
 		End Property
 
@@ -1783,7 +1783,7 @@ Module LayoutParser
 		Friend Overrides Function TryGetBlock(ByVal acc As Long, ByRef outbuf As DataStream.DataBlock) As Boolean
 
 			If TryGetCached(acc, outbuf) Then Return True
-			outbuf = DataStream.tz
+			outbuf = DataStream.EmptyBlock
 
 			If acc < 0 Then Return False
 			If acc >= _limit Then Return False
@@ -1964,7 +1964,7 @@ Module LayoutParser
 					' read besides the target returns False, so one loss per cylinder is
 					' tolerated.
 					Dim q As New DataStream.DataBlock
-					Dim mint As DataStream.DataBlock = DataStream.tz
+					Dim mint As DataStream.DataBlock = DataStream.EmptyBlock
 					For t = 0 To CInt(_channels - 1)
 						If t <> x_row Then
 							Dim t2 As Integer = _slots(CInt(y))(t)
@@ -1984,8 +1984,8 @@ Module LayoutParser
 
 							Dim s As Integer
 							For s = 0 To 511
-								q.xd(s) = _
-									q.xd(s) Xor mint.xd(s)
+								q.Data(s) = _
+									q.Data(s) Xor mint.Data(s)
 							Next
 						End If
 					Next
@@ -2218,7 +2218,7 @@ Module LayoutParser
 		''' </summary>
 		Friend Overrides Function TryGetBlock(ByVal acc As Long, ByRef outbuf As DataStream.DataBlock) As Boolean
 			If TryGetCached(acc, outbuf) Then Return True
-			outbuf = DataStream.tz
+			outbuf = DataStream.EmptyBlock
 
 			If _children.Count = 0 Then Return False
 
@@ -2309,7 +2309,7 @@ Module LayoutParser
 			If stride <= 0 Then stride = 1
 			_stride = stride
 			_label = ResourceStrings.rt(-6200132) & stride
-			xl = t
+			_caption = t
 		End Sub
 
 		Friend Function GetStride() As Long
@@ -2322,7 +2322,7 @@ Module LayoutParser
 		''' </summary>
 		Friend Overrides Function TryGetBlock(ByVal acc As Long, ByRef outbuf As DataStream.DataBlock) As Boolean
 			If TryGetCached(acc, outbuf) Then Return True
-			outbuf = DataStream.tz
+			outbuf = DataStream.EmptyBlock
 
 			If _children.Count = 0 Then Return False
 			If acc < 0 Then Return False

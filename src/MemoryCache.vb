@@ -23,7 +23,7 @@ Module MemoryCache
    End Sub
 
    Friend Function TryGet(ByVal owner As DataStream.CacheOwner, ByVal pageId As Long, ByRef block As DataStream.DataBlock) As Boolean
-      block = DataStream.tz
+      block = DataStream.EmptyBlock
       If disabled Then Return False
       Dim pages As System.Collections.Generic.Dictionary(Of Long, DataStream.DataBlock) = Nothing
 
@@ -32,7 +32,7 @@ Module MemoryCache
          If pages.TryGetValue(pageId, block) Then
             Return True
          Else
-            block = DataStream.tz
+            block = DataStream.EmptyBlock
             Return False
          End If
       End SyncLock

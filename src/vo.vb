@@ -41,7 +41,7 @@ Module ScanModule
 
                     Dim p As New LayoutParser.LeafSpan(record.Start * sectorMultiplier, record.GetSectorCount() * sectorMultiplier, source, String.Empty)
                     p.SetKind(DataStream.EntryKind.GptPartition)
-                    p.SetLabel(record.Label)
+                    p.SetCaption(record.Label)
                     results.Add(p)
                 Next index
 
@@ -147,7 +147,7 @@ Module ScanModule
                     ' extendedBase. A logical entry with start 63 in the table at block 1000 lands
                     ' at 1063.
                     Dim partition As New LayoutParser.LeafSpan(blockIndex + .PartitionStart, .PartitionLength, source, String.Empty)
-                    partition.SetLabel(label)
+                    partition.SetCaption(label)
                     partition.SetKind(DataStream.EntryKind.MbrPartition)
                     results.Add(partition)
                     ErrorReporter.LogMessage(String.Format(ResourceStrings.GetString(-6199172), blockIndex, partitionIndex, blockIndex + .PartitionStart, InteropUtilities.FormatFileSize(.PartitionLength * 512), label, .PartitionStart))  ''note that we're sacrificing a little speed for a lot of readable logs
@@ -186,7 +186,7 @@ Module ScanModule
                     ' An entry is kept only if it ends strictly before the source capacity.
                     If record.GetOffset() + record.GetLength() < source.Capacity() Then
                         Dim p As New LayoutParser.LeafSpan(record.GetOffset(), record.GetLength(), source, String.Empty)
-                        p.SetLabel(record.GetTitle() & ResourceStrings.GetString(-6205714) & record.GetName())
+                        p.SetCaption(record.GetTitle() & ResourceStrings.GetString(-6205714) & record.GetName())
                         p.SetKind(DataStream.EntryKind.ApplePartition)
                         results.Add(p)
                     End If

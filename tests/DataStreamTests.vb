@@ -47,7 +47,7 @@ Public Class DataStreamTests
             For Each acc As Long In {2L, 100L, -1L}
                 Dim block As New DataStream.DataBlock
                 Assert.False(item.TryGetBlock(acc, block))
-                Assert.Same(DataStream.tz, block)
+                Assert.Same(DataStream.EmptyBlock, block)
             Next
             ' A partial block at the end is not a block, nor are blocks added after opening.
             images.Write("disk0.img", 1, 5)
@@ -57,7 +57,7 @@ Public Class DataStreamTests
             Dim last As New DataStream.DataBlock
             Assert.Equal(1L, device.Capacity)
             Assert.False(device.TryGetBlock(1, last))
-            Assert.Same(DataStream.tz, last)
+            Assert.Same(DataStream.EmptyBlock, last)
             Assert.True(device.TryGetBlock(0, last))
             Assert.Equal(5, last.GetByte(511))
         End Using

@@ -15,7 +15,7 @@ Public Class LayoutParserTests
     Private Shared Function Read(ByVal node As DataStream.DataSource, ByVal acc As Long) As Integer
         Dim b As DataStream.DataBlock = Nothing
         If Not node.TryGetBlock(acc, b) Then Return -1
-        Return b.xd(0)
+        Return b.Data(0)
     End Function
 
     Private Shared Function A(ByVal id As Integer, ByVal v As Object) As String
@@ -26,7 +26,7 @@ Public Class LayoutParserTests
         Return "<" & ResourceStrings.rt(id) & attrs & ">" & String.Join("", kids) & "</" & ResourceStrings.rt(id) & ">"
     End Function
 
-    ' A LeafSpan per start: -1 is a span over DataStream.tx (empty path), 60 runs past the file end.
+    ' A LeafSpan per start: -1 is a span over DataStream.NullSource (empty path), 60 runs past the file end.
     Private Shared Function Kids(ByVal file As String, ByVal ParamArray starts() As Integer) As String()
         Return starts.Select(Function(s) E(-6200912, A(-6200923, If(s < 0, "", file)) & _
             A(-6200934, Math.Max(s, 0)) & A(-6200947, 8))).ToArray()
@@ -43,7 +43,7 @@ Public Class LayoutParserTests
                                    ByVal ParamArray missing() As Integer) As StripeSet
         Dim s As New StripeSet(channels, kind)
         For k As Integer = 0 To channels - 1
-            Dim inner As DataStream.DataSource = If(missing.Contains(k), CType(DataStream.tx, DataStream.DataSource), New DataStream.ItemTag(file))
+            Dim inner As DataStream.DataSource = If(missing.Contains(k), CType(DataStream.NullSource, DataStream.DataSource), New DataStream.ItemTag(file))
             s.AddChild(New LeafSpan(k * 8 - 264192, 264200, inner))
             s.SetSlot(0, k, TagPacking.PackTag(k, 0))
         Next
@@ -145,13 +145,13 @@ Public Class LayoutParserTests
         Using images As New TestImages
             Dim f As String = Image(images)
             Dim fallback As New FallbackSet()
-            fallback.AddChild(New LeafSpan(0, 8, DataStream.tx))
+            fallback.AddChild(New LeafSpan(0, 8, DataStream.NullSource))
             fallback.AddChild(New LeafSpan(8, 8, New DataStream.ItemTag(f)))
             Assert.Equal(11, Read(fallback, 3))
             ' Unit 2, groups of 2 over 4 members: acc 7 is group 1 (members 2, 3) offset 3.
             Dim grouped As New GroupedSet(2, 2, 1, 0)
             For Each start As Integer In {0, 8, -1, 24}
-                grouped.AddChild(New LeafSpan(Math.Max(start, 0), 8, If(start < 0, CType(DataStream.tx, DataStream.DataSource), New DataStream.ItemTag(f))))
+                grouped.AddChild(New LeafSpan(Math.Max(start, 0), 8, If(start < 0, CType(DataStream.NullSource, DataStream.DataSource), New DataStream.ItemTag(f))))
             Next
             Assert.Equal(16L, grouped.Capacity)
             Assert.Equal(27, Read(grouped, 7))
@@ -227,7 +227,7 @@ Public Class LayoutParserTests
             For Each n As TreeNode In nodes
                 If Not TypeOf n Is StripeSet Then
                     n.AddChild(New LeafSpan(0, 8, New DataStream.ItemTag(f)))
-                    n.AddChild(New LeafSpan(8, 8, DataStream.tx))
+                    n.AddChild(New LeafSpan(8, 8, DataStream.NullSource))
                 End If
                 root.AddChild(n)
             Next
@@ -250,7 +250,7 @@ Public Class LayoutParserTests
             Dim f As String = Image(images)
             Dim series As New SeriesNode()
             series.AddChild(New LeafSpan(0, 8, New DataStream.ItemTag(f)))
-            series.AddChild(New LeafSpan(8, 4, DataStream.tx))
+            series.AddChild(New LeafSpan(8, 4, DataStream.NullSource))
             series.AddChild(New LeafSpan(40, 16, New DataStream.ItemTag(f)))
             Dim file As String = Path.Combine(images.Folder, "written.xml")
             Using x As System.Xml.XmlWriter = System.Xml.XmlWriter.Create(file)

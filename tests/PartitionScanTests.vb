@@ -24,7 +24,7 @@ Public Class PartitionScanTests
     ' "start+length label kind" for each span, sorted by start.
     Private Shared Function Show(list As List(Of DataStream.DataSource)) As String()
         Return list.Cast(Of LayoutParser.LeafSpan)().OrderBy(Function(p) p.GetStart()).
-            Select(Function(p) p.GetStart() & "+" & p.Capacity & " " & p.xx() & " " & KindOf(p).ToString()).ToArray()
+            Select(Function(p) p.GetStart() & "+" & p.Capacity & " " & p.GetCaption() & " " & KindOf(p).ToString()).ToArray()
     End Function
 
     Private Shared Function Mbr(path As String, Optional special As List(Of DataStream.DataSource) = Nothing) As String()

@@ -20,7 +20,7 @@ Public Class RaidAndDynamicDiskTests
 
     ' The tag of block acc, or -1 when the read fails.
     Private Shared Function Rd(src As DataStream.DataSource, acc As Long) As Integer
-        Dim b As DataStream.DataBlock = DataStream.tz
+        Dim b As DataStream.DataBlock = DataStream.EmptyBlock
         Return If(src.TryGetBlock(acc, b), BitConverter.ToInt32(b.Data, 0), -1)
     End Function
 
@@ -81,7 +81,7 @@ Public Class RaidAndDynamicDiskTests
             ' Version 0.90, left-symmetric, 2048-byte chunks, member 2 of 3 missing.
             Dim found = Scan(Md(img, "a", False, 5, 2, 2048, 3, 0), Md(img, "b", False, 5, 2, 2048, 3, 1))
             Check(Assert.Single(found), GetType(MirroredSet), 3, 64, 0, 1000, 5, 2001, 9, 1005 Xor 2005)
-            Assert.Same(DataStream.tx, DirectCast(DirectCast(found(0), TreeNode)._children(2), LeafSpan)._inner)
+            Assert.Same(DataStream.NullSource, DirectCast(DirectCast(found(0), TreeNode)._children(2), LeafSpan)._inner)
         End Using
     End Sub
 

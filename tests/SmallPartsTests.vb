@@ -13,9 +13,9 @@ Public Class SmallPartsTests
         Private ReadOnly entry As New DataStream.DataBlock
 
         Sub New()
-            Array.Copy({&H50, &H4D, 0, 0, 0, 0, 0, 1, 0, 0, 0, 16, 0, 0, 0, 32}.Select(Function(v) CByte(v)).ToArray(), entry.xd, 16)
-            Text.Encoding.ASCII.GetBytes("Apple_HFS").CopyTo(entry.xd, 16)
-            Text.Encoding.ASCII.GetBytes("DISK").CopyTo(entry.xd, 48)
+            Array.Copy({&H50, &H4D, 0, 0, 0, 0, 0, 1, 0, 0, 0, 16, 0, 0, 0, 32}.Select(Function(v) CByte(v)).ToArray(), entry.Data, 16)
+            Text.Encoding.ASCII.GetBytes("Apple_HFS").CopyTo(entry.Data, 16)
+            Text.Encoding.ASCII.GetBytes("DISK").CopyTo(entry.Data, 48)
         End Sub
 
         Friend Overrides ReadOnly Property Capacity As Long
@@ -230,10 +230,10 @@ Public Class SmallPartsTests
             Assert.True(MemoryCache.Contains(a, 5))
             Assert.False(MemoryCache.Contains(a, 6))
             Assert.False(MemoryCache.TryGet(a, 6, got))
-            Assert.Same(DataStream.tz, got)
+            Assert.Same(DataStream.EmptyBlock, got)
             Assert.False(MemoryCache.Contains(b, 5))
             Assert.False(MemoryCache.TryGet(b, 5, got))
-            Assert.Same(DataStream.tz, got)
+            Assert.Same(DataStream.EmptyBlock, got)
 
             MemoryCache.Add(b, 5, second)
             Assert.True(MemoryCache.TryGet(b, 5, got))
