@@ -222,13 +222,13 @@ Module DiskImageScanner
 
         If Not msft.IsValid() Then Return
         Dim str1 As String = ResourceStrings.rt(-6193649)
-        ErrorReporter.amj(String.Format(str1, position, msft.ToVersionString(), msft.BuildVolumeKey(), msft._mediaType, msft._format, msft._sectorsPerBlock, msft._sectorCount))
+        ErrorReporter.LogMessage(String.Format(str1, position, msft.ToVersionString(), msft.BuildVolumeKey(), msft._mediaType, msft._format, msft._sectorsPerBlock, msft._sectorCount))
 
         Dim entry As UShort = 65535
         If msft._entryIndex <= UBound(msft._entryTable) Then
             entry = msft._entryTable(CInt(msft._entryIndex))
         End If
-        ErrorReporter.ami(ResourceStrings.rt(-6193474), entry, msft._startOffset, msft.BuildVolumeKey(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        ErrorReporter.LogFormat(ResourceStrings.rt(-6193474), entry, msft._startOffset, msft.BuildVolumeKey(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         ' Only member indices 0 to 127 are stored. The 65535 default and any larger table value
         ' leave this disk out of every array.
         If entry < 128 Then
@@ -254,7 +254,7 @@ Module DiskImageScanner
 
         If Not msft.IsValid() Then Return
         Dim str1 As String = ResourceStrings.rt(-6193506)
-        ErrorReporter.amj(String.Format(str1, position, msft.ToVersionString(), msft.BuildTrackKey(), msft._dataFormat, msft._layerCount, msft._sizeBytes, msft._trackMode, msft._entryIndex, msft._blockSize))
+        ErrorReporter.LogMessage(String.Format(str1, position, msft.ToVersionString(), msft.BuildTrackKey(), msft._dataFormat, msft._layerCount, msft._sizeBytes, msft._trackMode, msft._entryIndex, msft._blockSize))
 
         Dim fr As SectorEntry = New SectorEntry(setDefinition)
         Dim index As Integer
@@ -292,7 +292,7 @@ Module DiskImageScanner
     ''' </summary>
     Private Function UnnamedFunc(ByVal key As String, ByVal position As Long) As LayoutParser.TreeNode
         Dim Files As SortedList(Of Integer, SectorEntry) = IOTypingDictionary(key)
-        ErrorReporter.ami(ResourceStrings.rt(-6194916), Files.Values(0)._sectorCount, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        ErrorReporter.LogFormat(ResourceStrings.rt(-6194916), Files.Values(0)._sectorCount, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Dim ior As LayoutParser.StrideSet = New LayoutParser.StrideSet(CLng(Files.Values(0)._sectorCount), String.Empty)
         Dim AllFound As Boolean = False
 
@@ -301,10 +301,10 @@ Module DiskImageScanner
                 ' A zero length means each member is taken whole, from offset 0 to its capacity.
                 If Not (position = 0) Then
                     ior.AddChild(New LayoutParser.LeafSpan(IOTypingDictionary(key)(k)._startOffset, position, IOTypingDictionary(key)(k)._source, String.Format(ResourceStrings.rt(-6194940), k)))
-                    ErrorReporter.ami(ResourceStrings.rt(-6194839), k, position, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    ErrorReporter.LogFormat(ResourceStrings.rt(-6194839), k, position, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 Else
                     ior.AddChild(New LayoutParser.LeafSpan(0, IOTypingDictionary(key)(k)._source.Capacity(), IOTypingDictionary(key)(k)._source, String.Format(ResourceStrings.rt(-6194940), k)))
-                    ErrorReporter.ami(ResourceStrings.rt(-6194758), k, IOTypingDictionary(key)(k)._source.Capacity(), 0, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    ErrorReporter.LogFormat(ResourceStrings.rt(-6194758), k, IOTypingDictionary(key)(k)._source.Capacity(), 0, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 End If
             Else
                 ' A single missing member discards the whole array here, unlike the builders that
@@ -366,11 +366,11 @@ Module DiskImageScanner
         For k As Integer = 0 To Files.Values(0)._blockCount - 1
             If Files.ContainsKey(k) Then
                 ior.AddChild(New LayoutParser.LeafSpan(IOTypingDictionary(key)(k)._startOffset, position, IOTypingDictionary(key)(k)._source, ResourceStrings.rt(-6194750) & k))
-                ErrorReporter.ami(ResourceStrings.rt(-6195158), k, position, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                ErrorReporter.LogFormat(ResourceStrings.rt(-6195158), k, position, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
             Else
                 ior.AddChild(New LayoutParser.LeafSpan(0, position, DataStream.NullSource, ResourceStrings.rt(-6195073)))
                 ReservedAccessData += 1
-                ErrorReporter.ami(ResourceStrings.rt(-6195104), k, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                ErrorReporter.LogFormat(ResourceStrings.rt(-6195104), k, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             End If
         Next
         Return ior
@@ -378,7 +378,7 @@ Module DiskImageScanner
 
     Private Function ReparseFunc(ByVal key As String, ByVal position As Long, ByRef ReservedAccessData As Integer) As LayoutParser.TreeNode
         Dim Files As SortedList(Of Integer, SectorEntry) = IOTypingDictionary(key)
-        ErrorReporter.ami(ResourceStrings.rt(-6195129), Files.Values(0)._sectorCount, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        ErrorReporter.LogFormat(ResourceStrings.rt(-6195129), Files.Values(0)._sectorCount, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Dim ior As LayoutParser.SeriesNode = New LayoutParser.SeriesNode(String.Empty)
         Dim AllFound As Boolean = False
         For k As Integer = 0 To Files.Values(0)._blockCount - 1
@@ -396,10 +396,10 @@ Module DiskImageScanner
 
                 If position <> 0 Then
                     ior.AddChild(New LayoutParser.LeafSpan(IOTypingDictionary(key)(k)._startOffset, pp, IOTypingDictionary(key)(k)._source, ResourceStrings.rt(-6195012) & k))
-                    ErrorReporter.ami(ResourceStrings.rt(-6194839), k, pp, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    ErrorReporter.LogFormat(ResourceStrings.rt(-6194839), k, pp, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 Else
                     ior.AddChild(New LayoutParser.LeafSpan(0, pp, IOTypingDictionary(key)(k)._source, ResourceStrings.rt(-6195012) & k))
-                    ErrorReporter.ami(ResourceStrings.rt(-6194758), k, pp, 0, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    ErrorReporter.LogFormat(ResourceStrings.rt(-6194758), k, pp, 0, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 End If
             Else
                 AllFound = True
@@ -420,11 +420,11 @@ Module DiskImageScanner
         Dim AttributeType As Integer = (Files.Values(0)._format \ 256) Mod 128
         Dim IsNonresident As Integer = Files.Values(0)._format \ 32768
 
-        ErrorReporter.ami(ResourceStrings.rt(-6195035), Files.Values(0)._sectorCount, AttributeFlag, AttributeType, IsNonresident, Nothing, Nothing, Nothing, Nothing, Nothing)
+        ErrorReporter.LogFormat(ResourceStrings.rt(-6195035), Files.Values(0)._sectorCount, AttributeFlag, AttributeType, IsNonresident, Nothing, Nothing, Nothing, Nothing, Nothing)
         ' Only a middle part of 1 with nothing at bit 15 or above is built; anything else is
         ' reported and dropped.
         If Not (AttributeType = 1) Or Not (IsNonresident = 0) Then
-            ErrorReporter.amj(ResourceStrings.rt(-6194981))
+            ErrorReporter.LogMessage(ResourceStrings.rt(-6194981))
             Return Nothing
         End If
 
@@ -433,14 +433,14 @@ Module DiskImageScanner
             If Files.ContainsKey(k) Then
                 If position <> 0 Then
                     ior.AddChild(New LayoutParser.LeafSpan(IOTypingDictionary(key)(k)._startOffset, position, IOTypingDictionary(key)(k)._source, ResourceStrings.rt(-6194369) & k))
-                    ErrorReporter.ami(ResourceStrings.rt(-6194839), k, position, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.GetName(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    ErrorReporter.LogFormat(ResourceStrings.rt(-6194839), k, position, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.GetName(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 Else
                     ior.AddChild(New LayoutParser.LeafSpan(0, IOTypingDictionary(key)(k)._source.Capacity(), IOTypingDictionary(key)(k)._source, ResourceStrings.rt(-6194369) & k))
-                    ErrorReporter.ami(ResourceStrings.rt(-6194758), k, IOTypingDictionary(key)(k)._source.Capacity(), 0, IOTypingDictionary(key)(k)._source.GetName(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    ErrorReporter.LogFormat(ResourceStrings.rt(-6194758), k, IOTypingDictionary(key)(k)._source.Capacity(), 0, IOTypingDictionary(key)(k)._source.GetName(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 End If
             Else
                 ior.AddChild(New LayoutParser.LeafSpan(0, position, DataStream.NullSource, ResourceStrings.rt(-6194395)))
-                ErrorReporter.ami(ResourceStrings.rt(-6195104), k, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                ErrorReporter.LogFormat(ResourceStrings.rt(-6195104), k, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 ReservedAccessData += 1
             End If
         Next
@@ -464,7 +464,7 @@ Module DiskImageScanner
             q.Enqueue(e)
         Next
 
-        ErrorReporter.ami(ResourceStrings.rt(-6194428), q.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        ErrorReporter.LogFormat(ResourceStrings.rt(-6194428), q.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Dim t1 = Now()
         While q.Count > 0
             Dim d As DataStream.DataSource = q.Dequeue()
@@ -506,13 +506,13 @@ Module DiskImageScanner
                 Next
             Next
         End While
-        ErrorReporter.ami(ResourceStrings.rt(-6194353), Now.Subtract(t1).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        ErrorReporter.LogFormat(ResourceStrings.rt(-6194353), Now.Subtract(t1).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         If reporter IsNot Nothing Then reporter.Invoke(ResourceStrings.rt(-6194263), String.Empty)
         For Each key In IOTypingDictionary.Keys
             Dim sd As SortedList(Of Integer, SectorEntry) = IOTypingDictionary(key)
 
-            ErrorReporter.ami(ResourceStrings.rt(-6194290), key, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            ErrorReporter.LogFormat(ResourceStrings.rt(-6194290), key, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Dim sectorAccessDetails As Boolean = True
             ' Every member must agree with member 0 on these four fields. A single mismatch skips
             ' the whole array.
@@ -524,7 +524,7 @@ Module DiskImageScanner
             Next
 
             If Not (sectorAccessDetails) Then
-                ErrorReporter.amj(ResourceStrings.rt(-6194187))
+                ErrorReporter.LogMessage(ResourceStrings.rt(-6194187))
                 Continue For
             End If
 

@@ -7,10 +7,6 @@ Friend Module ErrorReporter
         Trace.WriteLine(message)
     End Sub
 
-    Friend Sub amj(ByVal message As String)
-        LogMessage(message)
-    End Sub
-
     ''' <summary>
     ''' Callers pass Nothing for the arguments they do not use.
     ''' </summary>
@@ -18,23 +14,11 @@ Friend Module ErrorReporter
         LogMessage(String.Format(format, args))
     End Sub
 
-    Friend Sub ami(ByVal format As String, ByVal ParamArray args() As Object)
-        LogFormat(format, args)
-    End Sub
-
     Friend Sub LogException(ByVal ex As Exception)
         LogMessage(ex.ToString())
     End Sub
 
-    Friend Sub LogExceptionA(ByVal ex As Exception)
-        LogException(ex)
-    End Sub
-
-    Friend Sub amk(ByVal ex As Exception)
-        LogException(ex)
-    End Sub
-
-    Friend Sub LogEventA(ByVal id As Integer, ByVal ParamArray args() As Object)
+    Friend Sub LogEvent(ByVal id As Integer, ByVal ParamArray args() As Object)
         LogMessage(id.ToString("X") & " " & String.Join(" ", args))
     End Sub
 
@@ -46,7 +30,7 @@ Friend Module ErrorReporter
         LogMessage(caller.DeclaringType.Name & "." & caller.Name)
     End Sub
 
-    Friend Function amn(ByVal data() As Byte) As String
+    Friend Function ToHexText(ByVal data() As Byte) As String
         Return BitConverter.ToString(data).Replace("-", " ")
     End Function
 

@@ -428,7 +428,7 @@ Friend Module InteropUtilities
                 Throw New ApplicationException("Cursor file not found")
             End If
         Catch ex As Exception
-            ErrorReporter.amk(ex)
+            ErrorReporter.LogException(ex)
             result = Cursors.Default
         End Try
         appCursor = result

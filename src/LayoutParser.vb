@@ -130,7 +130,7 @@ Module LayoutParser
 		As TreeNode
 		Dim newitem As TreeNode = Nothing
 
-		ErrorReporter.amj(node.Name)
+		ErrorReporter.LogMessage(node.Name)
 
 		Select Case node.Name.ToLower
 			Case ResourceStrings.rt(-6200862)
@@ -504,7 +504,7 @@ Module LayoutParser
 			Dim newnode As System.Xml.XmlNode = _
 				tree.ChildNodes(i)
 
-			ErrorReporter.ami(ResourceStrings.rt(-6197882), newnode.Name, _
+			ErrorReporter.LogFormat(ResourceStrings.rt(-6197882), newnode.Name, _
 				newnode.ChildNodes.Count)
 
 			Dim at As Integer
@@ -512,7 +512,7 @@ Module LayoutParser
 			If newnode.Attributes IsNot Nothing Then
 				For at = 0 To newnode.Attributes.Count - 1
 
-					ErrorReporter.ami(ResourceStrings.rt(-6197771), _
+					ErrorReporter.LogFormat(ResourceStrings.rt(-6197771), _
 						newnode.Attributes(at).Name, _
 						newnode.Attributes(at).Value)
 				Next
@@ -1392,8 +1392,8 @@ Module LayoutParser
 			If _cache Is Nothing Then Return False
 			If Not _cache.ContainsKey(acc) Then Return False
 
-			ErrorReporter.ami(ResourceStrings.rt(-6200313), acc, _
-				ErrorReporter.amn(_cache(acc).Data))
+			ErrorReporter.LogFormat(ResourceStrings.rt(-6200313), acc, _
+				ErrorReporter.ToHexText(_cache(acc).Data))
 			outbuf = _cache(acc)
 			Return True
 		End Function

@@ -2,7 +2,7 @@ Imports System.Threading
 
 Module HexStringConverter
     Friend Function HexToText(ByVal s As String, ByVal IsUnicode As Boolean) As String
-        Call ErrorReporter.LogEventA(&HF827, s, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        Call ErrorReporter.LogEvent(&HF827, s, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Dim ret As String = String.Empty
         If s.Length < 2 Then Return String.Empty
         Dim original As String = s
@@ -46,7 +46,7 @@ Module SingleInstanceGuard
         Try
             myMutex = New Mutex(True, "LowLevelFormat", myMutexWasCreated)
         Catch ex As Exception
-            Call ErrorReporter.LogExceptionA(ex)
+            Call ErrorReporter.LogException(ex)
         End Try
         ' Another copy holds the mutex: this one opens nothing and does not start.
         If myMutex IsNot Nothing AndAlso Not myMutexWasCreated Then Return False
