@@ -62,7 +62,7 @@ Module DiskImageScanner
         End Sub
 
         Friend Function BuildVolumeKey() As String
-            Dim fmt As String = ResourceStrings.rt(-6193601)
+            Dim fmt As String = ResourceStrings.GetString(-6193601)
             Return String.Format(fmt, _key0, _key1, _key2, _key3)
         End Function
 
@@ -83,7 +83,7 @@ Module DiskImageScanner
         End Function
 
         Friend Function ToVersionString() As String
-            Return String.Format(ResourceStrings.rt(-6193635), _version, _revision)
+            Return String.Format(ResourceStrings.GetString(-6193635), _version, _revision)
         End Function
     End Class
 
@@ -157,7 +157,7 @@ Module DiskImageScanner
         Friend _entryIndex As UInteger
 
         Friend Function BuildTrackKey() As String
-            Dim fmt As String = ResourceStrings.rt(-6193601)
+            Dim fmt As String = ResourceStrings.GetString(-6193601)
             Return String.Format(fmt, _key0, _key1, _key2, _key3)
         End Function
 
@@ -174,7 +174,7 @@ Module DiskImageScanner
         End Function
 
         Friend Function ToVersionString() As String
-            Return String.Format(ResourceStrings.rt(-6193635), _version, _revision)
+            Return String.Format(ResourceStrings.GetString(-6193635), _version, _revision)
         End Function
     End Class
 
@@ -221,14 +221,14 @@ Module DiskImageScanner
         InteropUtilities.FillStructureFromBytes(file, 0UI, CUInt(Marshal.SizeOf(msft)), msft)
 
         If Not msft.IsValid() Then Return
-        Dim str1 As String = ResourceStrings.rt(-6193649)
+        Dim str1 As String = ResourceStrings.GetString(-6193649)
         ErrorReporter.LogMessage(String.Format(str1, position, msft.ToVersionString(), msft.BuildVolumeKey(), msft._mediaType, msft._format, msft._sectorsPerBlock, msft._sectorCount))
 
         Dim entry As UShort = 65535
         If msft._entryIndex <= UBound(msft._entryTable) Then
             entry = msft._entryTable(CInt(msft._entryIndex))
         End If
-        ErrorReporter.LogFormat(ResourceStrings.rt(-6193474), entry, msft._startOffset, msft.BuildVolumeKey(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        ErrorReporter.LogFormat(ResourceStrings.GetString(-6193474), entry, msft._startOffset, msft.BuildVolumeKey(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         ' Only member indices 0 to 127 are stored. The 65535 default and any larger table value
         ' leave this disk out of every array.
         If entry < 128 Then
@@ -253,7 +253,7 @@ Module DiskImageScanner
         InteropUtilities.FillStructureFromBytes(file, 0UI, CUInt(Marshal.SizeOf(msft)), msft)
 
         If Not msft.IsValid() Then Return
-        Dim str1 As String = ResourceStrings.rt(-6193506)
+        Dim str1 As String = ResourceStrings.GetString(-6193506)
         ErrorReporter.LogMessage(String.Format(str1, position, msft.ToVersionString(), msft.BuildTrackKey(), msft._dataFormat, msft._layerCount, msft._sizeBytes, msft._trackMode, msft._entryIndex, msft._blockSize))
 
         Dim fr As SectorEntry = New SectorEntry(setDefinition)
@@ -284,7 +284,7 @@ Module DiskImageScanner
 
     Private Function MftSpecialFunc(ByVal sortedFiles As IList(Of SectorEntry), ByVal position As Long) As LayoutParser.TreeNode
         ' Only the lowest-indexed member is used; any other members with the same key are ignored.
-        Return New LayoutParser.LeafSpan(sortedFiles(0)._startOffset, position, sortedFiles(0)._source, ResourceStrings.rt(-6194894))
+        Return New LayoutParser.LeafSpan(sortedFiles(0)._startOffset, position, sortedFiles(0)._source, ResourceStrings.GetString(-6194894))
     End Function
 
     ''' <summary>
@@ -292,7 +292,7 @@ Module DiskImageScanner
     ''' </summary>
     Private Function UnnamedFunc(ByVal key As String, ByVal position As Long) As LayoutParser.TreeNode
         Dim Files As SortedList(Of Integer, SectorEntry) = IOTypingDictionary(key)
-        ErrorReporter.LogFormat(ResourceStrings.rt(-6194916), Files.Values(0)._sectorCount, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        ErrorReporter.LogFormat(ResourceStrings.GetString(-6194916), Files.Values(0)._sectorCount, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Dim ior As LayoutParser.StrideSet = New LayoutParser.StrideSet(CLng(Files.Values(0)._sectorCount), String.Empty)
         Dim AllFound As Boolean = False
 
@@ -300,11 +300,11 @@ Module DiskImageScanner
             If Files.ContainsKey(k) Then
                 ' A zero length means each member is taken whole, from offset 0 to its capacity.
                 If Not (position = 0) Then
-                    ior.AddChild(New LayoutParser.LeafSpan(IOTypingDictionary(key)(k)._startOffset, position, IOTypingDictionary(key)(k)._source, String.Format(ResourceStrings.rt(-6194940), k)))
-                    ErrorReporter.LogFormat(ResourceStrings.rt(-6194839), k, position, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    ior.AddChild(New LayoutParser.LeafSpan(IOTypingDictionary(key)(k)._startOffset, position, IOTypingDictionary(key)(k)._source, String.Format(ResourceStrings.GetString(-6194940), k)))
+                    ErrorReporter.LogFormat(ResourceStrings.GetString(-6194839), k, position, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 Else
-                    ior.AddChild(New LayoutParser.LeafSpan(0, IOTypingDictionary(key)(k)._source.Capacity(), IOTypingDictionary(key)(k)._source, String.Format(ResourceStrings.rt(-6194940), k)))
-                    ErrorReporter.LogFormat(ResourceStrings.rt(-6194758), k, IOTypingDictionary(key)(k)._source.Capacity(), 0, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    ior.AddChild(New LayoutParser.LeafSpan(0, IOTypingDictionary(key)(k)._source.Capacity(), IOTypingDictionary(key)(k)._source, String.Format(ResourceStrings.GetString(-6194940), k)))
+                    ErrorReporter.LogFormat(ResourceStrings.GetString(-6194758), k, IOTypingDictionary(key)(k)._source.Capacity(), 0, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 End If
             Else
                 ' A single missing member discards the whole array here, unlike the builders that
@@ -325,7 +325,7 @@ Module DiskImageScanner
         For i As Integer = 0 To Files.Count - 1
             ' The label carries the position in the sorted list, not the member index, so the
             ' first label ends in 0 even when member 0 is missing.
-            ior.AddChild(New LayoutParser.LeafSpan(Files.Values(i)._startOffset, position, Files.Values(i)._source, ResourceStrings.rt(-6194805) & i))
+            ior.AddChild(New LayoutParser.LeafSpan(Files.Values(i)._startOffset, position, Files.Values(i)._source, ResourceStrings.GetString(-6194805) & i))
         Next
         Return ior
     End Function
@@ -336,11 +336,11 @@ Module DiskImageScanner
 
         For k As Integer = 0 To Files.Values(0)._blockCount - 1
             If Files.ContainsKey(k) Then
-                ior.AddChild(New LayoutParser.LeafSpan(IOTypingDictionary(key)(k)._startOffset, position, IOTypingDictionary(key)(k)._source, ResourceStrings.rt(-6194699) & k))
+                ior.AddChild(New LayoutParser.LeafSpan(IOTypingDictionary(key)(k)._startOffset, position, IOTypingDictionary(key)(k)._source, ResourceStrings.GetString(-6194699) & k))
             Else
                 ' The placeholder keeps child k at member index k. It is counted in
                 ' ReservedAccessData, which the caller reports.
-                ior.AddChild(New LayoutParser.LeafSpan(0, position, DataStream.NullSource, ResourceStrings.rt(-6194722)))
+                ior.AddChild(New LayoutParser.LeafSpan(0, position, DataStream.NullSource, ResourceStrings.GetString(-6194722)))
                 ReservedAccessData += 1
             End If
         Next
@@ -365,12 +365,12 @@ Module DiskImageScanner
 
         For k As Integer = 0 To Files.Values(0)._blockCount - 1
             If Files.ContainsKey(k) Then
-                ior.AddChild(New LayoutParser.LeafSpan(IOTypingDictionary(key)(k)._startOffset, position, IOTypingDictionary(key)(k)._source, ResourceStrings.rt(-6194750) & k))
-                ErrorReporter.LogFormat(ResourceStrings.rt(-6195158), k, position, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                ior.AddChild(New LayoutParser.LeafSpan(IOTypingDictionary(key)(k)._startOffset, position, IOTypingDictionary(key)(k)._source, ResourceStrings.GetString(-6194750) & k))
+                ErrorReporter.LogFormat(ResourceStrings.GetString(-6195158), k, position, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
             Else
-                ior.AddChild(New LayoutParser.LeafSpan(0, position, DataStream.NullSource, ResourceStrings.rt(-6195073)))
+                ior.AddChild(New LayoutParser.LeafSpan(0, position, DataStream.NullSource, ResourceStrings.GetString(-6195073)))
                 ReservedAccessData += 1
-                ErrorReporter.LogFormat(ResourceStrings.rt(-6195104), k, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                ErrorReporter.LogFormat(ResourceStrings.GetString(-6195104), k, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             End If
         Next
         Return ior
@@ -378,7 +378,7 @@ Module DiskImageScanner
 
     Private Function ReparseFunc(ByVal key As String, ByVal position As Long, ByRef ReservedAccessData As Integer) As LayoutParser.TreeNode
         Dim Files As SortedList(Of Integer, SectorEntry) = IOTypingDictionary(key)
-        ErrorReporter.LogFormat(ResourceStrings.rt(-6195129), Files.Values(0)._sectorCount, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        ErrorReporter.LogFormat(ResourceStrings.GetString(-6195129), Files.Values(0)._sectorCount, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Dim ior As LayoutParser.SeriesNode = New LayoutParser.SeriesNode(String.Empty)
         Dim AllFound As Boolean = False
         For k As Integer = 0 To Files.Values(0)._blockCount - 1
@@ -395,11 +395,11 @@ Module DiskImageScanner
                 End If
 
                 If position <> 0 Then
-                    ior.AddChild(New LayoutParser.LeafSpan(IOTypingDictionary(key)(k)._startOffset, pp, IOTypingDictionary(key)(k)._source, ResourceStrings.rt(-6195012) & k))
-                    ErrorReporter.LogFormat(ResourceStrings.rt(-6194839), k, pp, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    ior.AddChild(New LayoutParser.LeafSpan(IOTypingDictionary(key)(k)._startOffset, pp, IOTypingDictionary(key)(k)._source, ResourceStrings.GetString(-6195012) & k))
+                    ErrorReporter.LogFormat(ResourceStrings.GetString(-6194839), k, pp, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 Else
-                    ior.AddChild(New LayoutParser.LeafSpan(0, pp, IOTypingDictionary(key)(k)._source, ResourceStrings.rt(-6195012) & k))
-                    ErrorReporter.LogFormat(ResourceStrings.rt(-6194758), k, pp, 0, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    ior.AddChild(New LayoutParser.LeafSpan(0, pp, IOTypingDictionary(key)(k)._source, ResourceStrings.GetString(-6195012) & k))
+                    ErrorReporter.LogFormat(ResourceStrings.GetString(-6194758), k, pp, 0, IOTypingDictionary(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 End If
             Else
                 AllFound = True
@@ -420,11 +420,11 @@ Module DiskImageScanner
         Dim AttributeType As Integer = (Files.Values(0)._format \ 256) Mod 128
         Dim IsNonresident As Integer = Files.Values(0)._format \ 32768
 
-        ErrorReporter.LogFormat(ResourceStrings.rt(-6195035), Files.Values(0)._sectorCount, AttributeFlag, AttributeType, IsNonresident, Nothing, Nothing, Nothing, Nothing, Nothing)
+        ErrorReporter.LogFormat(ResourceStrings.GetString(-6195035), Files.Values(0)._sectorCount, AttributeFlag, AttributeType, IsNonresident, Nothing, Nothing, Nothing, Nothing, Nothing)
         ' Only a middle part of 1 with nothing at bit 15 or above is built; anything else is
         ' reported and dropped.
         If Not (AttributeType = 1) Or Not (IsNonresident = 0) Then
-            ErrorReporter.LogMessage(ResourceStrings.rt(-6194981))
+            ErrorReporter.LogMessage(ResourceStrings.GetString(-6194981))
             Return Nothing
         End If
 
@@ -432,15 +432,15 @@ Module DiskImageScanner
         For k As Integer = 0 To Files.Values(0)._blockCount - 1
             If Files.ContainsKey(k) Then
                 If position <> 0 Then
-                    ior.AddChild(New LayoutParser.LeafSpan(IOTypingDictionary(key)(k)._startOffset, position, IOTypingDictionary(key)(k)._source, ResourceStrings.rt(-6194369) & k))
-                    ErrorReporter.LogFormat(ResourceStrings.rt(-6194839), k, position, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.GetName(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    ior.AddChild(New LayoutParser.LeafSpan(IOTypingDictionary(key)(k)._startOffset, position, IOTypingDictionary(key)(k)._source, ResourceStrings.GetString(-6194369) & k))
+                    ErrorReporter.LogFormat(ResourceStrings.GetString(-6194839), k, position, IOTypingDictionary(key)(k)._startOffset, IOTypingDictionary(key)(k)._source.GetName(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 Else
-                    ior.AddChild(New LayoutParser.LeafSpan(0, IOTypingDictionary(key)(k)._source.Capacity(), IOTypingDictionary(key)(k)._source, ResourceStrings.rt(-6194369) & k))
-                    ErrorReporter.LogFormat(ResourceStrings.rt(-6194758), k, IOTypingDictionary(key)(k)._source.Capacity(), 0, IOTypingDictionary(key)(k)._source.GetName(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    ior.AddChild(New LayoutParser.LeafSpan(0, IOTypingDictionary(key)(k)._source.Capacity(), IOTypingDictionary(key)(k)._source, ResourceStrings.GetString(-6194369) & k))
+                    ErrorReporter.LogFormat(ResourceStrings.GetString(-6194758), k, IOTypingDictionary(key)(k)._source.Capacity(), 0, IOTypingDictionary(key)(k)._source.GetName(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 End If
             Else
-                ior.AddChild(New LayoutParser.LeafSpan(0, position, DataStream.NullSource, ResourceStrings.rt(-6194395)))
-                ErrorReporter.LogFormat(ResourceStrings.rt(-6195104), k, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                ior.AddChild(New LayoutParser.LeafSpan(0, position, DataStream.NullSource, ResourceStrings.GetString(-6194395)))
+                ErrorReporter.LogFormat(ResourceStrings.GetString(-6195104), k, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 ReservedAccessData += 1
             End If
         Next
@@ -464,11 +464,11 @@ Module DiskImageScanner
             q.Enqueue(e)
         Next
 
-        ErrorReporter.LogFormat(ResourceStrings.rt(-6194428), q.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        ErrorReporter.LogFormat(ResourceStrings.GetString(-6194428), q.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Dim t1 = Now()
         While q.Count > 0
             Dim d As DataStream.DataSource = q.Dequeue()
-            If reporter IsNot Nothing Then reporter.Invoke(ResourceStrings.rt(-6194330), d.RenderText())
+            If reporter IsNot Nothing Then reporter.Invoke(ResourceStrings.GetString(-6194330), d.RenderText())
 
             Dim files As New List(Of Long)
             ' Only the first and last 32768 sectors are searched. Each range is inclusive, so it
@@ -506,13 +506,13 @@ Module DiskImageScanner
                 Next
             Next
         End While
-        ErrorReporter.LogFormat(ResourceStrings.rt(-6194353), Now.Subtract(t1).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        ErrorReporter.LogFormat(ResourceStrings.GetString(-6194353), Now.Subtract(t1).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
-        If reporter IsNot Nothing Then reporter.Invoke(ResourceStrings.rt(-6194263), String.Empty)
+        If reporter IsNot Nothing Then reporter.Invoke(ResourceStrings.GetString(-6194263), String.Empty)
         For Each key In IOTypingDictionary.Keys
             Dim sd As SortedList(Of Integer, SectorEntry) = IOTypingDictionary(key)
 
-            ErrorReporter.LogFormat(ResourceStrings.rt(-6194290), key, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            ErrorReporter.LogFormat(ResourceStrings.GetString(-6194290), key, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Dim sectorAccessDetails As Boolean = True
             ' Every member must agree with member 0 on these four fields. A single mismatch skips
             ' the whole array.
@@ -524,7 +524,7 @@ Module DiskImageScanner
             Next
 
             If Not (sectorAccessDetails) Then
-                ErrorReporter.LogMessage(ResourceStrings.rt(-6194187))
+                ErrorReporter.LogMessage(ResourceStrings.GetString(-6194187))
                 Continue For
             End If
 
@@ -545,25 +545,25 @@ Module DiskImageScanner
             ' message.
             Select Case sd.Values(0)._mediaType
                 Case -4
-                    DataRunDetails = ResourceStrings.rt(-6194224)
+                    DataRunDetails = ResourceStrings.GetString(-6194224)
                     dr = MftSpecialFunc(sd.Values, sectorSampling)
                 Case 0
-                    DataRunDetails = ResourceStrings.rt(-6194237)
+                    DataRunDetails = ResourceStrings.GetString(-6194237)
                     dr = UnnamedFunc(key, sectorSampling)
                 Case 1
-                    DataRunDetails = ResourceStrings.rt(-6194633)
+                    DataRunDetails = ResourceStrings.GetString(-6194633)
                     dr = IndexFunc(key, sectorSampling)
                 Case 4
-                    DataRunDetails = ResourceStrings.rt(-6194645)
+                    DataRunDetails = ResourceStrings.GetString(-6194645)
                     dr = ParityFunc(key, sectorSampling, counter)
                 Case 5
-                    DataRunDetails = ResourceStrings.rt(-6194657)
+                    DataRunDetails = ResourceStrings.GetString(-6194657)
                     dr = UnknownAttribFunc(key, sectorSampling, counter)
                 Case -1
-                    DataRunDetails = ResourceStrings.rt(-6194669)
+                    DataRunDetails = ResourceStrings.GetString(-6194669)
                     dr = ReparseFunc(key, sectorSampling, counter)
                 Case 10
-                    DataRunDetails = ResourceStrings.rt(-6194680)
+                    DataRunDetails = ResourceStrings.GetString(-6194680)
                     dr = DeviceAndReparseFunc(key, sectorSampling, counter)
             End Select
 
@@ -571,9 +571,9 @@ Module DiskImageScanner
                 If (Not DataRunDetails = String.Empty) Then
                     ' The child count includes the placeholder spans for missing members; counter
                     ' says how many of the children are placeholders.
-                    DataRunDetails += ResourceStrings.rt(-6205360) + dr._children.Count.ToString + ResourceStrings.rt(-6194565)
+                    DataRunDetails += ResourceStrings.GetString(-6205360) + dr._children.Count.ToString + ResourceStrings.GetString(-6194565)
                     If counter > 0 Then
-                        DataRunDetails += ResourceStrings.rt(-6205360) + counter.ToString + ResourceStrings.rt(-6194578)
+                        DataRunDetails += ResourceStrings.GetString(-6205360) + counter.ToString + ResourceStrings.GetString(-6194578)
                     End If
                 End If
 

@@ -633,7 +633,7 @@ Friend Module InteropUtilities
             Process.Start(target)
         Catch ex As Exception
             Dim message As String = "Failed to open " & target
-            MessageBox.Show(owner, message, ResourceStrings.rt(-6208448), MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            MessageBox.Show(owner, message, ResourceStrings.GetString(-6208448), MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         End Try
 
     End Sub

@@ -6,17 +6,17 @@ Module LayoutParser
 	Friend Function GetKindLabel(ByVal kind As ClusterModule.ClusterInfo) As String
 		Select Case kind
 			Case ClusterModule.ClusterInfo.MIRROR
-				Return ResourceStrings.rt(-6194224)
+				Return ResourceStrings.GetString(-6194224)
 			Case ClusterModule.ClusterInfo.RAID0
-				Return ResourceStrings.rt(-6196342)
+				Return ResourceStrings.GetString(-6196342)
 			Case ClusterModule.ClusterInfo.RAID5
-				Return ResourceStrings.rt(-6200531)
+				Return ResourceStrings.GetString(-6200531)
 			Case ClusterModule.ClusterInfo.RAID6
-				Return ResourceStrings.rt(-6200518)
+				Return ResourceStrings.GetString(-6200518)
 			Case Else
 				Trace.Assert(False)
 				Throw New System.Exception( _
-					ResourceStrings.rt(-6200550))
+					ResourceStrings.GetString(-6200550))
 		End Select
 	End Function
 
@@ -92,7 +92,7 @@ Module LayoutParser
 	''' Compares the first 17 characters in lower case. It falls through to False when they differ.
 	''' </summary>
 	Friend Function IsLongForm(ByVal mapstring As String) As Boolean
-		If Left(mapstring, 17).ToLower() = ResourceStrings.rt(-6200562) Then
+		If Left(mapstring, 17).ToLower() = ResourceStrings.GetString(-6200562) Then
 			Return True
 		End If
 	End Function
@@ -106,15 +106,15 @@ Module LayoutParser
 		Dim t As DataStream.DataSource = Nothing
 		If mapstring = String.Empty Then
 			Return DataStream.NullSource
-		ElseIf Left(mapstring, 4) = ResourceStrings.rt(-6208997) Then
+		ElseIf Left(mapstring, 4) = ResourceStrings.GetString(-6208997) Then
 			If IsLongForm(mapstring) = True Then
 				t = New DataStream.BlockDevice( _
 					Right(mapstring, Len(mapstring) - 17))
-			ElseIf mapstring(5) = ResourceStrings.rt(-6209008) Then
+			ElseIf mapstring(5) = ResourceStrings.GetString(-6209008) Then
 				t = New DataStream.DiskDrive(mapstring(4))
 			Else
 				Throw New System.Exception( _
-					ResourceStrings.rt(-6200458))
+					ResourceStrings.GetString(-6200458))
 			End If
 		Else
 			t = New DataStream.ItemTag(mapstring)
@@ -133,9 +133,9 @@ Module LayoutParser
 		ErrorReporter.LogMessage(node.Name)
 
 		Select Case node.Name.ToLower
-			Case ResourceStrings.rt(-6200862)
+			Case ResourceStrings.GetString(-6200862)
 				newitem = New SeriesNode(String.Empty)
-			Case ResourceStrings.rt(-6200478)
+			Case ResourceStrings.GetString(-6200478)
 
 				Dim Start As Long = 0
 				Dim i As Integer
@@ -144,7 +144,7 @@ Module LayoutParser
 				' InvalidCastException.
 				For i = 0 To node.Attributes.Count - 1
 					If node.Attributes(i).Name.ToLower() = _
-						ResourceStrings.rt(-6200146) Then
+						ResourceStrings.GetString(-6200146) Then
 						Start = node.Attributes(i).Value
 					End If
 				Next
@@ -152,17 +152,17 @@ Module LayoutParser
 				' Start begins at 0, so this also rejects a missing attribute.
 				If Start = 0 Then
 					Throw New System.Exception( _
-						ResourceStrings.rt(-6200490))
+						ResourceStrings.GetString(-6200490))
 				End If
 
 				If node.ChildNodes.Count < 2 Then
 					Throw New System.Exception( _
-						ResourceStrings.rt(-6200397))
+						ResourceStrings.GetString(-6200397))
 				End If
 
 				newitem = New StrideSet(Start, String.Empty)
 
-			Case ResourceStrings.rt(-6200432), ResourceStrings.rt(-6200444)
+			Case ResourceStrings.GetString(-6200432), ResourceStrings.GetString(-6200444)
 
 				Dim start As Long = 0
 				Dim SystemDriveX As Long = 0
@@ -179,59 +179,59 @@ Module LayoutParser
 
 				For i = 0 To node.Attributes.Count - 1
 					If node.Attributes(i).Name.ToLower() = _
-						ResourceStrings.rt(-6200146) Then
+						ResourceStrings.GetString(-6200146) Then
 						start = node.Attributes(i).Value
 					End If
 
 					If node.Attributes(i).Name.ToLower() = _
-						ResourceStrings.rt(-6199483) Then
+						ResourceStrings.GetString(-6199483) Then
 						If node.Attributes(i).Value.ToLower.Trim = _
-							ResourceStrings.rt(-6199739) Then
+							ResourceStrings.GetString(-6199739) Then
 							RowMode = Timing.Async
 						End If
 						If node.Attributes(i).Value.ToLower.Trim = _
-							ResourceStrings.rt(-6199728) Then
+							ResourceStrings.GetString(-6199728) Then
 							RowMode = Timing.Sync
 						End If
 					End If
 
 					If node.Attributes(i).Name.ToLower() = _
-						ResourceStrings.rt(-6199623) Then
+						ResourceStrings.GetString(-6199623) Then
 						SystemDriveX = _
 							node.Attributes(i).Value
 					End If
 
 					If node.Attributes(i).Name.ToLower() = _
-						ResourceStrings.rt(-6199636) Then
+						ResourceStrings.GetString(-6199636) Then
 						RedundantDriveX = _
 							node.Attributes(i).Value
 					End If
 
 					If node.Attributes(i).Name.ToLower() = _
-						ResourceStrings.rt(-6199651) Then
+						ResourceStrings.GetString(-6199651) Then
 						stripeWidth = _
 							node.Attributes(i).Value
 					End If
 
 					If node.Attributes(i).Name.ToLower() = _
-						ResourceStrings.rt(-6199663) Then
+						ResourceStrings.GetString(-6199663) Then
 						stripeShift = _
 							node.Attributes(i).Value
 					End If
 
 					If node.Attributes(i).Name.ToLower() = _
-						ResourceStrings.rt(-6200328) Then
+						ResourceStrings.GetString(-6200328) Then
 						' Unlike the other attributes, this comparison is case-sensitive.
 						MirrorFirst = _
-							node.Attributes(i).Value = ResourceStrings.rt(-6201015)
+							node.Attributes(i).Value = ResourceStrings.GetString(-6201015)
 					End If
 
 					If node.Attributes(i).Name.ToLower() = _
-						ResourceStrings.rt(-6200343) Then
+						ResourceStrings.GetString(-6200343) Then
 						' The value is lower-cased, and any value other than the one checked
 						' selects Pbottom.
 						If node.Attributes(i).Value.ToLower() <> _
-							ResourceStrings.rt(-6200352) Then
+							ResourceStrings.GetString(-6200352) Then
 							FormatMode = Alignment.Pbottom
 						End If
 					End If
@@ -239,45 +239,45 @@ Module LayoutParser
 
 				If start = 0 Then
 					Throw New System.Exception( _
-						ResourceStrings.rt(-6200490))
+						ResourceStrings.GetString(-6200490))
 				End If
 
 				' One element name needs at least three children and the other at least four.
 				If node.ChildNodes.Count < 3 And _
-					node.Name.ToLower() = ResourceStrings.rt(-6200432) Then
+					node.Name.ToLower() = ResourceStrings.GetString(-6200432) Then
 					Throw New System.Exception( _
-						ResourceStrings.rt(-6200363))
+						ResourceStrings.GetString(-6200363))
 				End If
 
 				If node.ChildNodes.Count < 4 And _
-					node.Name.ToLower() = ResourceStrings.rt(-6200444) Then
+					node.Name.ToLower() = ResourceStrings.GetString(-6200444) Then
 					Throw New System.Exception( _
-						ResourceStrings.rt(-6200782))
+						ResourceStrings.GetString(-6200782))
 				End If
 
 				' Both drive indices must name a child position from 0 to ChildNodes.Count - 1.
 				If SystemDriveX < 0 Then _
 					Throw New System.Exception( _
-						ResourceStrings.rt(-6200817))
+						ResourceStrings.GetString(-6200817))
 				If SystemDriveX >= node.ChildNodes.Count Then _
 					Throw New System.Exception( _
-						ResourceStrings.rt(-6200817))
+						ResourceStrings.GetString(-6200817))
 				If RedundantDriveX < 0 Then _
 					Throw New System.Exception( _
-						ResourceStrings.rt(-6200817))
+						ResourceStrings.GetString(-6200817))
 				If RedundantDriveX >= node.ChildNodes.Count Then _
 					Throw New System.Exception( _
-						ResourceStrings.rt(-6200817))
+						ResourceStrings.GetString(-6200817))
 
 				If stripeShift < 0 Then
 					stripeShift = stripeWidth
 				End If
 
-				If node.Name.ToLower() = ResourceStrings.rt(-6200432) Then
+				If node.Name.ToLower() = ResourceStrings.GetString(-6200432) Then
 					newitem = New MirroredSet(start, _
 						SystemDriveX, RedundantDriveX, _
 						RowMode, stripeWidth, stripeShift, String.Empty)
-				ElseIf node.Name.ToLower() = ResourceStrings.rt(-6200444) Then
+				ElseIf node.Name.ToLower() = ResourceStrings.GetString(-6200444) Then
 					newitem = New ParityGroup(start, _
 						SystemDriveX, RedundantDriveX, RowMode, _
 						FormatMode, stripeWidth, stripeShift, _
@@ -286,7 +286,7 @@ Module LayoutParser
 					Trace.Assert(False)
 				End If
 
-			Case ResourceStrings.rt(-6200710)
+			Case ResourceStrings.GetString(-6200710)
 
 				Dim start As Long = 0
 				Dim ExtType As Delivery = Delivery.Undefined
@@ -297,22 +297,22 @@ Module LayoutParser
 
 				For i = 0 To node.Attributes.Count - 1
 					If node.Attributes(i).Name.ToLower() = _
-						ResourceStrings.rt(-6200146) Then
+						ResourceStrings.GetString(-6200146) Then
 						start = node.Attributes(i).Value
 					End If
 
 					If node.Attributes(i).Name.ToLower() = _
-						ResourceStrings.rt(-6199329) Then
+						ResourceStrings.GetString(-6199329) Then
 						PromiseShift = node.Attributes(i).Value
 					End If
 
 					If node.Attributes(i).Name.ToLower() = _
-						ResourceStrings.rt(-6199483) Then
+						ResourceStrings.GetString(-6199483) Then
 						Select Case _
 							node.Attributes(i).Value.ToLower()
-							Case ResourceStrings.rt(-6199368)
+							Case ResourceStrings.GetString(-6199368)
 								ExtType = Delivery.Near
-							Case ResourceStrings.rt(-6200723)
+							Case ResourceStrings.GetString(-6200723)
 								ExtType = Delivery.Promise
 						End Select
 					End If
@@ -320,29 +320,29 @@ Module LayoutParser
 
 				If start = 0 Then
 					Throw New System.Exception( _
-						ResourceStrings.rt(-6200737))
+						ResourceStrings.GetString(-6200737))
 				End If
 
 				If node.ChildNodes.Count < 3 Then
 					Throw New System.Exception( _
-						ResourceStrings.rt(-6200645))
+						ResourceStrings.GetString(-6200645))
 				End If
 
 				If ExtType = Delivery.Undefined Then
 					Throw New System.Exception( _
-						ResourceStrings.rt(-6200681))
+						ResourceStrings.GetString(-6200681))
 				End If
 
 				' Promise needs a non-zero distance. With 0, the second copy would land on the
 				' same member one row down.
 				If ExtType = Delivery.Promise And PromiseShift = 0 Then
 					Throw New System.Exception( _
-						ResourceStrings.rt(-6200586))
+						ResourceStrings.GetString(-6200586))
 				End If
 
 				newitem = New NearPromiseSet(start, ExtType, PromiseShift)
 
-			Case ResourceStrings.rt(-6200912)
+			Case ResourceStrings.GetString(-6200912)
 
 				Dim mapstring As String = String.Empty
 				Dim start As Long = 0
@@ -351,17 +351,17 @@ Module LayoutParser
 				Dim i As Integer
 
 				For i = 0 To node.Attributes.Count - 1
-					If node.Attributes(i).Name.ToLower() = ResourceStrings.rt(-6200923) Then
+					If node.Attributes(i).Name.ToLower() = ResourceStrings.GetString(-6200923) Then
 						mapstring = node.Attributes(i).Value
 					End If
 
 					If node.Attributes(i).Name.ToLower() = _
-						ResourceStrings.rt(-6200934) Then
+						ResourceStrings.GetString(-6200934) Then
 						start = CLng(node.Attributes(i).Value)
 					End If
 
 					If node.Attributes(i).Name.ToLower() = _
-						ResourceStrings.rt(-6200947) Then
+						ResourceStrings.GetString(-6200947) Then
 						limit = CLng(node.Attributes(i).Value)
 					End If
 				Next
@@ -370,7 +370,7 @@ Module LayoutParser
 
 				If m Is Nothing Then
 					Throw New System.Exception( _
-						ResourceStrings.rt(-6200628) & _
+						ResourceStrings.GetString(-6200628) & _
 						mapstring)
 				End If
 
@@ -378,7 +378,7 @@ Module LayoutParser
 				If limit = 0 Then limit = m.Capacity - start
 
 				newitem = New LeafSpan(start, limit, m, String.Empty)
-			Case ResourceStrings.rt(-6197964)
+			Case ResourceStrings.GetString(-6197964)
 				Dim chan As Integer = -1
 				Dim cap As ClusterModule.ClusterInfo = 0
 
@@ -387,19 +387,19 @@ Module LayoutParser
 
 				For i = 0 To node.Attributes.Count - 1
 					If node.Attributes(i).Name.ToLower() = _
-						ResourceStrings.rt(-6201205) Then
+						ResourceStrings.GetString(-6201205) Then
 						chan = CInt(node.Attributes(i).Value)
 					End If
 					If node.Attributes(i).Name.ToLower() = _
-						ResourceStrings.rt(-6196367) Then
+						ResourceStrings.GetString(-6196367) Then
 						Select Case node.Attributes(i).Value.ToLower()
-							Case ResourceStrings.rt(-6201091)
+							Case ResourceStrings.GetString(-6201091)
 								cap = ClusterModule.ClusterInfo.MIRROR
-							Case ResourceStrings.rt(-6197097)
+							Case ResourceStrings.GetString(-6197097)
 								cap = ClusterModule.ClusterInfo.RAID0
-							Case ResourceStrings.rt(-6201104)
+							Case ResourceStrings.GetString(-6201104)
 								cap = ClusterModule.ClusterInfo.RAID5
-							Case ResourceStrings.rt(-6199623)
+							Case ResourceStrings.GetString(-6199623)
 								cap = ClusterModule.ClusterInfo.RAID6
 						End Select
 					End If
@@ -409,15 +409,15 @@ Module LayoutParser
 				' names.
 				If chan < 1 Or cap = 0 Then _
 					Throw New System.Exception( _
-						ResourceStrings.rt(-6197984))
+						ResourceStrings.GetString(-6197984))
 
-				newitem = New StripeSet(chan, cap, ResourceStrings.rt(-6209505))
+				newitem = New StripeSet(chan, cap, ResourceStrings.GetString(-6209505))
 
 				For n = 0 To node.ChildNodes.Count - 1
 					Dim subChild As System.Xml.XmlNode = _
 						node.ChildNodes(n)
 
-					If subChild.Name.ToLower = ResourceStrings.rt(-6201123) Then
+					If subChild.Name.ToLower = ResourceStrings.GetString(-6201123) Then
 						Dim lin, vol As String
 						lin = String.Empty
 						vol = String.Empty
@@ -425,32 +425,32 @@ Module LayoutParser
 						For a = 0 To subChild.Attributes.Count - 1
 
 							If subChild.Attributes(a).Name.ToLower = _
-								ResourceStrings.rt(-6197892) Then _
+								ResourceStrings.GetString(-6197892) Then _
 								lin = subChild.Attributes(a).Value
 
 							If subChild.Attributes(a).Name.ToLower = _
-								ResourceStrings.rt(-6197904) Then _
+								ResourceStrings.GetString(-6197904) Then _
 								vol = subChild.Attributes(a).Value
 						Next
 
 						' Each map row must list exactly chan entries. One entry string stands for
 						' an empty slot (-1); the others are parsed as integers after a fixed
 						' prefix.
-						Dim Lst() As String = Split(vol, ResourceStrings.rt(-6201115))
+						Dim Lst() As String = Split(vol, ResourceStrings.GetString(-6201115))
 						If Lst.Length <> chan Then _
 							Throw New System.Exception( _
-								ResourceStrings.rt(-6197917))
+								ResourceStrings.GetString(-6197917))
 
 						Dim k As Integer
 						For k = 0 To chan - 1
 							Dim OutVal As Integer = 0
-							If Lst(k).ToLower = ResourceStrings.rt(-6197937) Then
+							If Lst(k).ToLower = ResourceStrings.GetString(-6197937) Then
 								OutVal = -1
 							Else
-								OutVal = CInt(ResourceStrings.rt(-6197952) & Lst(k))
+								OutVal = CInt(ResourceStrings.GetString(-6197952) & Lst(k))
 							End If
 							DirectCast(newitem, StripeSet). _
-								SetSlot(CLng(ResourceStrings.rt(-6197952) & lin), k, OutVal)
+								SetSlot(CLng(ResourceStrings.GetString(-6197952) & lin), k, OutVal)
 						Next
 
 					End If
@@ -468,7 +468,7 @@ Module LayoutParser
 
 			' Map rows were already consumed above and produce no node.
 			If node.ChildNodes(c).Name.ToLower = _
-				ResourceStrings.rt(-6201123) Then Continue For
+				ResourceStrings.GetString(-6201123) Then Continue For
 
 			Dim newitem2 As TreeNode = _
 				ParseNode(node.ChildNodes(c))
@@ -476,7 +476,7 @@ Module LayoutParser
 			' Any child that maps to no node type aborts the whole load.
 			If newitem2 Is Nothing Then
 				Throw New System.Exception( _
-					ResourceStrings.rt(-6197833))
+					ResourceStrings.GetString(-6197833))
 			Else
 				newitem.AddChild(newitem2)
 			End If
@@ -498,13 +498,13 @@ Module LayoutParser
 
 		tree.Load(FileName)
 
-		ViewHelpers.WriteLog(ResourceStrings.rt(-6197858), FileName)
+		ViewHelpers.WriteLog(ResourceStrings.GetString(-6197858), FileName)
 		Dim i As Integer
 		For i = 0 To tree.ChildNodes.Count - 1
 			Dim newnode As System.Xml.XmlNode = _
 				tree.ChildNodes(i)
 
-			ErrorReporter.LogFormat(ResourceStrings.rt(-6197882), newnode.Name, _
+			ErrorReporter.LogFormat(ResourceStrings.GetString(-6197882), newnode.Name, _
 				newnode.ChildNodes.Count)
 
 			Dim at As Integer
@@ -512,7 +512,7 @@ Module LayoutParser
 			If newnode.Attributes IsNot Nothing Then
 				For at = 0 To newnode.Attributes.Count - 1
 
-					ErrorReporter.LogFormat(ResourceStrings.rt(-6197771), _
+					ErrorReporter.LogFormat(ResourceStrings.GetString(-6197771), _
 						newnode.Attributes(at).Name, _
 						newnode.Attributes(at).Value)
 				Next
@@ -536,7 +536,7 @@ Module LayoutParser
 
 		Public Sub New()
 			MyBase.New()
-			_label = ResourceStrings.rt(-6200249)
+			_label = ResourceStrings.GetString(-6200249)
 		End Sub
 
 		Friend Overrides Function RenderText() As String
@@ -559,12 +559,12 @@ Module LayoutParser
 		End Function
 
 		Friend Overrides Sub WriteXml(ByVal x As System.Xml.XmlWriter)
-			x.WriteStartElement(ResourceStrings.rt(-6200249))
+			x.WriteStartElement(ResourceStrings.GetString(-6200249))
 			x.WriteEndElement()
 		End Sub
 
 		Friend Overrides Function Describe() As String
-			Return ResourceStrings.rt(-6200249)
+			Return ResourceStrings.GetString(-6200249)
 		End Function
 
 	End Class
@@ -598,17 +598,17 @@ Module LayoutParser
 			Trace.Assert(_skew >= 0)
 			_mode = mode
 
-			_label = ResourceStrings.rt(-6194657)
+			_label = ResourceStrings.GetString(-6194657)
 			_label = _label & _
-				_blockSize.ToString & ResourceStrings.rt(-6200225)
+				_blockSize.ToString & ResourceStrings.GetString(-6200225)
 			_label = _label & _
-				_skew.ToString & ResourceStrings.rt(-6200225)
+				_skew.ToString & ResourceStrings.GetString(-6200225)
 			_label = _label & _
-				_offset.ToString & ResourceStrings.rt(-6200225)
+				_offset.ToString & ResourceStrings.GetString(-6200225)
 			_label = _label & _
-				_spacing.ToString & ResourceStrings.rt(-6200225)
+				_spacing.ToString & ResourceStrings.GetString(-6200225)
 			_label = _label & _
-				_period.ToString & ResourceStrings.rt(-6200225)
+				_period.ToString & ResourceStrings.GetString(-6200225)
 			_label = _label & _mode.ToString
 		End Sub
 
@@ -674,7 +674,7 @@ Module LayoutParser
 						(RowIndex + 1 + sector Mod (pc - 1)) Mod pc
 				Case Else
 					Throw New System.Exception( _
-						ResourceStrings.rt(-6199345))
+						ResourceStrings.GetString(-6199345))
 			End Select
 
 			Trace.Assert(mapindex >= 0)
@@ -718,7 +718,7 @@ Module LayoutParser
 		End Function
 
 		Friend Overrides Function Describe() As String
-			Dim t As String = ResourceStrings.rt(-6199767)
+			Dim t As String = ResourceStrings.GetString(-6199767)
 
 			Return String.Format(t, _mode.ToString, _
 				_children.Count, _blockSize, _
@@ -727,36 +727,36 @@ Module LayoutParser
 		End Function
 
 		Friend Overrides Sub WriteXml(ByVal x As System.Xml.XmlWriter)
-			x.WriteStartElement(ResourceStrings.rt(-6194657))
+			x.WriteStartElement(ResourceStrings.GetString(-6194657))
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6200146))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6200146))
 			x.WriteValue(_blockSize)
 			x.WriteEndAttribute()
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6199483))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6199483))
 			Select Case _mode
 				Case Timing.Sync
-					x.WriteValue(ResourceStrings.rt(-6199728))
+					x.WriteValue(ResourceStrings.GetString(-6199728))
 				Case Timing.Async
-					x.WriteValue(ResourceStrings.rt(-6199739))
+					x.WriteValue(ResourceStrings.GetString(-6199739))
 				Case Else
 					Trace.Assert(False)
 			End Select
 			x.WriteEndAttribute()
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6199623))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6199623))
 			x.WriteValue(_offset)
 			x.WriteEndAttribute()
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6199636))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6199636))
 			x.WriteValue(_skew)
 			x.WriteEndAttribute()
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6199651))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6199651))
 			x.WriteValue(_spacing)
 			x.WriteEndAttribute()
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6199663))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6199663))
 			x.WriteValue(_period)
 			x.WriteEndAttribute()
 
@@ -833,17 +833,17 @@ Module LayoutParser
 			_kind = ExtentType
 			_distance = PromiseRowShift
 
-			_label = ResourceStrings.rt(-6199546)
+			_label = ResourceStrings.GetString(-6199546)
 			_label = _label & _
-				_span.ToString & ResourceStrings.rt(-6200225)
+				_span.ToString & ResourceStrings.GetString(-6200225)
 			_label = _label & _
-				_distance.ToString & ResourceStrings.rt(-6200225)
+				_distance.ToString & ResourceStrings.GetString(-6200225)
 			_label = _label & _kind.ToString
 		End Sub
 
 		Friend Overrides Function Describe() As String
 			Return String.Format( _
-				ResourceStrings.rt(-6199431), _
+				ResourceStrings.GetString(-6199431), _
 				GetKind(), GetDistance(), _children.Count)
 		End Function
 
@@ -953,26 +953,26 @@ Module LayoutParser
 		End Function
 
 		Friend Overrides Sub WriteXml(ByVal x As System.Xml.XmlWriter)
-			x.WriteStartElement(ResourceStrings.rt(-6199546))
+			x.WriteStartElement(ResourceStrings.GetString(-6199546))
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6200146))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6200146))
 			x.WriteValue(_span)
 			x.WriteEndAttribute()
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6199483))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6199483))
 			Select Case _kind
 				Case Delivery.Near
-					x.WriteValue(ResourceStrings.rt(-6199368))
+					x.WriteValue(ResourceStrings.GetString(-6199368))
 					Exit Select
 				Case Delivery.Promise
-					x.WriteValue(ResourceStrings.rt(-6199379))
+					x.WriteValue(ResourceStrings.GetString(-6199379))
 					Exit Select
 				Case Else
-					Trace.Assert(False, ResourceStrings.rt(-6199393))
+					Trace.Assert(False, ResourceStrings.GetString(-6199393))
 			End Select
 			x.WriteEndAttribute()
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6199329))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6199329))
 			x.WriteValue(_distance)
 			x.WriteEndAttribute()
 
@@ -987,7 +987,7 @@ Module LayoutParser
 		Inherits TreeNode
 
 		Public Sub New(Optional ByVal t As String = "")
-			_label = ResourceStrings.rt(-6200849)
+			_label = ResourceStrings.GetString(-6200849)
 			_caption = t
 		End Sub
 
@@ -1033,16 +1033,16 @@ Module LayoutParser
 		End Function
 
 		Friend Overrides Sub WriteXml(ByVal x As System.Xml.XmlWriter)
-			x.WriteStartElement(ResourceStrings.rt(-6200862))
+			x.WriteStartElement(ResourceStrings.GetString(-6200862))
 			MyBase.WriteXml(x)
 			x.WriteEndElement()
 		End Sub
 
 		Friend Overrides Function Describe() As String
 			Return CStr(IIf(GetCaption() <> String.Empty, _
-				GetCaption() & ResourceStrings.rt(-6205714), _
-				String.Empty)) & ResourceStrings.rt(-6200873) & _
-				_children.Count & ResourceStrings.rt(-6200886)
+				GetCaption() & ResourceStrings.GetString(-6205714), _
+				String.Empty)) & ResourceStrings.GetString(-6200873) & _
+				_children.Count & ResourceStrings.GetString(-6200886)
 		End Function
 
 	End Class
@@ -1053,7 +1053,7 @@ Module LayoutParser
 		Private CurrentChild As Integer = 0
 
 		Public Sub New(Optional ByVal t As String = "")
-			_label = ResourceStrings.rt(-6200234)
+			_label = ResourceStrings.GetString(-6200234)
 			_caption = t
 		End Sub
 
@@ -1108,7 +1108,7 @@ Module LayoutParser
 		End Function
 
 		Friend Overrides Function Describe() As String
-			Return ResourceStrings.rt(-6196342)
+			Return ResourceStrings.GetString(-6196342)
 		End Function
 
 	End Class
@@ -1147,24 +1147,24 @@ Module LayoutParser
 				Trace.Assert(GetPeriod() = 1)
 			End If
 
-			_label = ResourceStrings.rt(-6199680)
+			_label = ResourceStrings.GetString(-6199680)
 			_label = _label & _
-				_blockSize.ToString & ResourceStrings.rt(-6200225)
+				_blockSize.ToString & ResourceStrings.GetString(-6200225)
 			_label = _label & _
-				_skew.ToString & ResourceStrings.rt(-6200225)
+				_skew.ToString & ResourceStrings.GetString(-6200225)
 			_label = _label & _
-				_offset.ToString & ResourceStrings.rt(-6200225)
+				_offset.ToString & ResourceStrings.GetString(-6200225)
 			_label = _label & _
-				_spacing.ToString & ResourceStrings.rt(-6200225)
+				_spacing.ToString & ResourceStrings.GetString(-6200225)
 			_label = _label & _
-				_period.ToString & ResourceStrings.rt(-6200225)
+				_period.ToString & ResourceStrings.GetString(-6200225)
 			_label = _label & _
-				_mode.ToString & ResourceStrings.rt(-6200225)
+				_mode.ToString & ResourceStrings.GetString(-6200225)
 			_label = _label & GetPlacement().ToString
 		End Sub
 
 		Friend Overrides Function Describe() As String
-			Dim t As String = ResourceStrings.rt(-6199564)
+			Dim t As String = ResourceStrings.GetString(-6199564)
 
 			Return String.Format(t, _mode.ToString, _
 				_children.Count, _blockSize, _
@@ -1252,7 +1252,7 @@ Module LayoutParser
 						(writeDrive + 1 + sector Mod (pc - 2)) Mod pc
 				Case Else
 					Throw New System.Exception( _
-						ResourceStrings.rt(-6201081))
+						ResourceStrings.GetString(-6201081))
 			End Select
 
 			Trace.Assert(mapindex >= 0)
@@ -1308,46 +1308,46 @@ Module LayoutParser
 		End Function
 
 		Friend Overrides Sub WriteXml(ByVal x As System.Xml.XmlWriter)
-			x.WriteStartElement(ResourceStrings.rt(-6199680))
+			x.WriteStartElement(ResourceStrings.GetString(-6199680))
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6200146))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6200146))
 			x.WriteValue(_blockSize)
 			x.WriteEndAttribute()
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6199483))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6199483))
 			Select Case _mode
 				Case Timing.Sync
-					x.WriteValue(ResourceStrings.rt(-6199728))
+					x.WriteValue(ResourceStrings.GetString(-6199728))
 				Case Timing.Async
-					x.WriteValue(ResourceStrings.rt(-6199739))
+					x.WriteValue(ResourceStrings.GetString(-6199739))
 				Case Else
 					Trace.Assert(False)
 			End Select
 			x.WriteEndAttribute()
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6199623))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6199623))
 			x.WriteValue(_offset)
 			x.WriteEndAttribute()
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6199636))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6199636))
 			x.WriteValue(_skew)
 			x.WriteEndAttribute()
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6199651))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6199651))
 			x.WriteValue(_spacing)
 			x.WriteEndAttribute()
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6199663))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6199663))
 			x.WriteValue(_period)
 			x.WriteEndAttribute()
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6200991))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6200991))
 			x.WriteValue(GetPlacement().ToString)
 			x.WriteEndAttribute()
 
 			If _mirrorFirst Then
-				x.WriteStartAttribute(ResourceStrings.rt(-6201000))
-				x.WriteValue(ResourceStrings.rt(-6201015))
+				x.WriteStartAttribute(ResourceStrings.GetString(-6201000))
+				x.WriteValue(ResourceStrings.GetString(-6201015))
 				x.WriteEndAttribute()
 			End If
 
@@ -1392,7 +1392,7 @@ Module LayoutParser
 			If _cache Is Nothing Then Return False
 			If Not _cache.ContainsKey(acc) Then Return False
 
-			ErrorReporter.LogFormat(ResourceStrings.rt(-6200313), acc, _
+			ErrorReporter.LogFormat(ResourceStrings.GetString(-6200313), acc, _
 				ErrorReporter.ToHexText(_cache(acc).Data))
 			outbuf = _cache(acc)
 			Return True
@@ -1411,9 +1411,9 @@ Module LayoutParser
 
 		Friend Overrides Function BuildKey() As String
 			Trace.Assert(_label <> String.Empty)
-			Dim key As String = _label & ResourceStrings.rt(-6200214)
+			Dim key As String = _label & ResourceStrings.GetString(-6200214)
 			For Each child As DataStream.DataSource In _children
-				key = key & ResourceStrings.rt(-6200225) & DirectCast(child, TreeNode).BuildKey()
+				key = key & ResourceStrings.GetString(-6200225) & DirectCast(child, TreeNode).BuildKey()
 			Next
 			Return key
 		End Function
@@ -1516,13 +1516,13 @@ Module LayoutParser
 
 		Friend Overrides Function BuildKey() As String
 			If _inner Is Nothing Then
-				Return ResourceStrings.rt(-6201023) & _start.ToString & _
-					ResourceStrings.rt(-6209008) & _length.ToString
+				Return ResourceStrings.GetString(-6201023) & _start.ToString & _
+					ResourceStrings.GetString(-6209008) & _length.ToString
 			End If
 			' An empty key from the source gives an empty key here too.
 			If _inner.BuildKey() = String.Empty Then Return String.Empty
-			Return _inner.BuildKey() & ResourceStrings.rt(-6209008) & _
-				_start.ToString & ResourceStrings.rt(-6209008) & _length.ToString
+			Return _inner.BuildKey() & ResourceStrings.GetString(-6209008) & _
+				_start.ToString & ResourceStrings.GetString(-6209008) & _length.ToString
 		End Function
 
 		Protected Overrides Sub CollectLeaves(ByVal list As List(Of LeafSpan))
@@ -1530,21 +1530,21 @@ Module LayoutParser
 		End Sub
 
 		Friend Overrides Sub WriteXml(ByVal x As System.Xml.XmlWriter)
-			x.WriteStartElement(ResourceStrings.rt(-6200912))
+			x.WriteStartElement(ResourceStrings.GetString(-6200912))
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6200923))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6200923))
 			x.WriteValue(_inner.GetName)
 			x.WriteEndAttribute()
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6200934))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6200934))
 			x.WriteValue(_start)
 			x.WriteEndAttribute()
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6200947))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6200947))
 			x.WriteValue(_length)
 			x.WriteEndAttribute()
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6200836))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6200836))
 			x.WriteValue(_inner.GetSummary)
 			x.WriteEndAttribute()
 
@@ -1552,7 +1552,7 @@ Module LayoutParser
 		End Sub
 
 		Friend Overrides Function Describe() As String
-			Return ResourceStrings.rt(-6194224)
+			Return ResourceStrings.GetString(-6194224)
 		End Function
 
 		Friend Overrides ReadOnly Property GetAvailability As DataStream.Availability
@@ -1682,18 +1682,18 @@ Module LayoutParser
 
 		Friend Overrides Function Describe() As String
 			Dim aa As String = _
-				ResourceStrings.rt(-6201285)
+				ResourceStrings.GetString(-6201285)
 
 			Select Case GetHealth()
 				Case Health.Normal
-					aa = ResourceStrings.rt(-6201295)
+					aa = ResourceStrings.GetString(-6201295)
 				Case Health.Failed
-					aa = ResourceStrings.rt(-6201306)
+					aa = ResourceStrings.GetString(-6201306)
 				Case Health.Degraded
-					aa = ResourceStrings.rt(-6201326)
+					aa = ResourceStrings.GetString(-6201326)
 			End Select
 
-			Dim t As String = ResourceStrings.rt(-6201341)
+			Dim t As String = ResourceStrings.GetString(-6201341)
 
 			Return String.Format( _
 				t, GetKindName(), _
@@ -1773,7 +1773,7 @@ Module LayoutParser
 		Friend Overrides ReadOnly Property GetSummary As String
 			Get
 				Return String.Format( _
-					ResourceStrings.rt(-6201278), _
+					ResourceStrings.GetString(-6201278), _
 					InteropUtilities.FormatFileSize(GetRecoverableSize() * 512), _
 					InteropUtilities.FormatFileSize(SizeInBytes()))
 			End Get
@@ -2016,24 +2016,24 @@ Module LayoutParser
 			Array.Sort(Key)
 
 			sb.Append(CType(_kind, Byte).ToString)
-			sb.Append(ResourceStrings.rt(-6200225))
+			sb.Append(ResourceStrings.GetString(-6200225))
 
 			Dim t As Integer
 			For t = 0 To Key.Length - 1
 				Dim cylinder As Integer = Key(t)
-				sb.Append(cylinder.ToString(ResourceStrings.rt(-6208931)))
-				sb.Append(ResourceStrings.rt(-6200225))
+				sb.Append(cylinder.ToString(ResourceStrings.GetString(-6208931)))
+				sb.Append(ResourceStrings.GetString(-6200225))
 
 				Dim channel As Integer
 				For channel = 0 To CInt(_channels - 1)
-					sb.Append(_slots(cylinder)(channel).ToString(ResourceStrings.rt(-6208931)))
+					sb.Append(_slots(cylinder)(channel).ToString(ResourceStrings.GetString(-6208931)))
 					If channel <> _channels - 1 Then sb.Append(";"c)
 				Next
-				sb.Append(ResourceStrings.rt(-6200225))
+				sb.Append(ResourceStrings.GetString(-6200225))
 			Next
 
 			For Each t2 As DataStream.DataSource In _children
-				sb.Append(ResourceStrings.rt(-6201175) & t2.BuildKey())
+				sb.Append(ResourceStrings.GetString(-6201175) & t2.BuildKey())
 			Next
 
 			_keyCache = sb.ToString
@@ -2041,23 +2041,23 @@ Module LayoutParser
 		End Function
 
 		Friend Overrides Sub WriteXml(ByVal x As System.Xml.XmlWriter)
-			x.WriteStartElement(ResourceStrings.rt(-6201185))
+			x.WriteStartElement(ResourceStrings.GetString(-6201185))
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6201205))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6201205))
 			x.WriteValue(_channels)
 			x.WriteEndAttribute()
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6196367))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6196367))
 
 			Select Case _kind
 				Case ClusterModule.ClusterInfo.MIRROR
-					x.WriteValue(ResourceStrings.rt(-6201091))
+					x.WriteValue(ResourceStrings.GetString(-6201091))
 				Case ClusterModule.ClusterInfo.RAID0
-					x.WriteValue(ResourceStrings.rt(-6197097))
+					x.WriteValue(ResourceStrings.GetString(-6197097))
 				Case ClusterModule.ClusterInfo.RAID5
-					x.WriteValue(ResourceStrings.rt(-6201104))
+					x.WriteValue(ResourceStrings.GetString(-6201104))
 				Case ClusterModule.ClusterInfo.RAID6
-					x.WriteValue(ResourceStrings.rt(-6199623))
+					x.WriteValue(ResourceStrings.GetString(-6199623))
 				Case Else
 					Trace.Assert(False)
 			End Select
@@ -2078,15 +2078,15 @@ Module LayoutParser
 				Dim ch As Integer
 				Dim fi As String = String.Empty
 				For ch = 0 To CInt(_channels - 1)
-					fi = fi & _slots(c)(ch).ToString(ResourceStrings.rt(-6208931))
+					fi = fi & _slots(c)(ch).ToString(ResourceStrings.GetString(-6208931))
 					If ch <> _channels - 1 Then _
-						fi = fi & ResourceStrings.rt(-6201115)
+						fi = fi & ResourceStrings.GetString(-6201115)
 				Next
-				x.WriteStartElement(ResourceStrings.rt(-6201123))
-				x.WriteStartAttribute(ResourceStrings.rt(-6201133))
-				x.WriteValue(c.ToString(ResourceStrings.rt(-6208931)))
+				x.WriteStartElement(ResourceStrings.GetString(-6201123))
+				x.WriteStartAttribute(ResourceStrings.GetString(-6201133))
+				x.WriteValue(c.ToString(ResourceStrings.GetString(-6208931)))
 				x.WriteEndAttribute()
-				x.WriteStartAttribute(ResourceStrings.rt(-6201145))
+				x.WriteStartAttribute(ResourceStrings.GetString(-6201145))
 				x.WriteValue(fi)
 				x.WriteEndAttribute()
 				x.WriteEndElement()
@@ -2188,10 +2188,10 @@ Module LayoutParser
 			_groupSize = groupSize
 			_unit = unit
 
-			_label = ResourceStrings.rt(-6194680) & GetUnit().ToString() & _
-				ResourceStrings.rt(-6200225) & GetGroupSize() & _
-				ResourceStrings.rt(-6200225) & GetGroupCount() & _
-				ResourceStrings.rt(-6200225) & GetOffset()
+			_label = ResourceStrings.GetString(-6194680) & GetUnit().ToString() & _
+				ResourceStrings.GetString(-6200225) & GetGroupSize() & _
+				ResourceStrings.GetString(-6200225) & GetGroupCount() & _
+				ResourceStrings.GetString(-6200225) & GetOffset()
 		End Sub
 
 		Friend Function GetUnit() As Long
@@ -2268,21 +2268,21 @@ Module LayoutParser
 		End Property
 
 		Friend Overrides Sub WriteXml(ByVal x As System.Xml.XmlWriter)
-			x.WriteStartElement(ResourceStrings.rt(-6194680))
+			x.WriteStartElement(ResourceStrings.GetString(-6194680))
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6200146))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6200146))
 			x.WriteValue(_unit)
 			x.WriteEndAttribute()
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6200075))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6200075))
 			x.WriteValue(GetGroupSize())
 			x.WriteEndAttribute()
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6200092))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6200092))
 			x.WriteValue(GetGroupCount())
 			x.WriteEndAttribute()
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6200108))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6200108))
 			x.WriteValue(GetOffset())
 			x.WriteEndAttribute()
 
@@ -2292,7 +2292,7 @@ Module LayoutParser
 		End Sub
 
 		Friend Overrides Function Describe() As String
-			Dim t As String = ResourceStrings.rt(-6200124)
+			Dim t As String = ResourceStrings.GetString(-6200124)
 
 			Return String.Format(t, _children.Count, _unit, _
 				GetGroupSize(), GetGroupCount(), GetOffset())
@@ -2308,7 +2308,7 @@ Module LayoutParser
 		Public Sub New(ByVal stride As Long, Optional ByVal t As String = "")
 			If stride <= 0 Then stride = 1
 			_stride = stride
-			_label = ResourceStrings.rt(-6200132) & stride
+			_label = ResourceStrings.GetString(-6200132) & stride
 			_caption = t
 		End Sub
 
@@ -2353,9 +2353,9 @@ Module LayoutParser
 		End Property
 
 		Friend Overrides Sub WriteXml(ByVal x As System.Xml.XmlWriter)
-			x.WriteStartElement(ResourceStrings.rt(-6194237))
+			x.WriteStartElement(ResourceStrings.GetString(-6194237))
 
-			x.WriteStartAttribute(ResourceStrings.rt(-6200146))
+			x.WriteStartAttribute(ResourceStrings.GetString(-6200146))
 			x.WriteValue(_stride)
 			x.WriteEndAttribute()
 
@@ -2365,8 +2365,8 @@ Module LayoutParser
 		End Sub
 
 		Friend Overrides Function Describe() As String
-			Return ResourceStrings.rt(-6200162) & _children.Count & _
-				ResourceStrings.rt(-6200177) & _stride
+			Return ResourceStrings.GetString(-6200162) & _children.Count & _
+				ResourceStrings.GetString(-6200177) & _stride
 		End Function
 
 	End Class

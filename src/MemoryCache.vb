@@ -51,7 +51,7 @@ Module MemoryCache
    Friend Sub Add(ByVal owner As DataStream.CacheOwner, ByVal pageId As Long, ByVal block As DataStream.DataBlock)
       If disabled Then Return
 
-      Trace.Assert(Not owner Is Nothing, ResourceStrings.rt(-6208300))
+      Trace.Assert(Not owner Is Nothing, ResourceStrings.GetString(-6208300))
 
       SyncLock syncRoot
 
@@ -93,11 +93,11 @@ Module MemoryCache
          For i As Long = 0 To bytes \ 512
             If keyQueue.Count < 32768 Then Return
             Dim key As CacheKey = keyQueue.Dequeue()
-            Trace.Assert(Not key Is Nothing, ResourceStrings.rt(-6208310))
-            Trace.Assert(Not key.Owner Is Nothing, ResourceStrings.rt(-6208319))
-            Trace.Assert(blocksByOwner.ContainsKey(key.Owner), ResourceStrings.rt(-6207688))
+            Trace.Assert(Not key Is Nothing, ResourceStrings.GetString(-6208310))
+            Trace.Assert(Not key.Owner Is Nothing, ResourceStrings.GetString(-6208319))
+            Trace.Assert(blocksByOwner.ContainsKey(key.Owner), ResourceStrings.GetString(-6207688))
             blocksByOwner(key.Owner).Remove(key.PageId)
-            Trace.Assert(Not blocksByOwner(key.Owner) Is Nothing, ResourceStrings.rt(-6207698))
+            Trace.Assert(Not blocksByOwner(key.Owner) Is Nothing, ResourceStrings.GetString(-6207698))
             ' Drop empty owner maps so they don't accumulate after all their pages are purged.
             If blocksByOwner(key.Owner).Count = 0 Then
                blocksByOwner.Remove(key.Owner)
@@ -150,7 +150,7 @@ Module MemoryCache
       Dim args As String() = System.Environment.GetCommandLineArgs()
       For Each arg As String In args
          arg = arg.ToLower
-         If arg = ResourceStrings.rt(-6207708) Or arg = ResourceStrings.rt(-6207723) Then
+         If arg = ResourceStrings.GetString(-6207708) Or arg = ResourceStrings.GetString(-6207723) Then
             disabled = True
             Exit For
          End If

@@ -13,8 +13,4 @@ Friend Module ResourceStrings
         Return "id" & Math.Abs(CLng(id)).ToString(Globalization.CultureInfo.InvariantCulture)
     End Function
 
-    Friend Function rt(ByVal id As Integer) As String
-        Return GetString(id)
-    End Function
-
 End Module

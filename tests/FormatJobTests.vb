@@ -115,7 +115,7 @@ Public Class FormatJobTests
             timer.Start()
             Using window As New MainWnd
                 InteropUtilities.OpenLink(window, "no-such-viewer:" & Guid.NewGuid().ToString())
-                Assert.Equal({ResourceStrings.rt(-6208448)}, captions)
+                Assert.Equal({ResourceStrings.GetString(-6208448)}, captions)
             End Using
         End Using
     End Sub

@@ -19,11 +19,11 @@ Public Class LayoutParserTests
     End Function
 
     Private Shared Function A(ByVal id As Integer, ByVal v As Object) As String
-        Return " " & ResourceStrings.rt(id) & "=""" & CStr(v) & """"
+        Return " " & ResourceStrings.GetString(id) & "=""" & CStr(v) & """"
     End Function
 
     Private Shared Function E(ByVal id As Integer, ByVal attrs As String, ByVal ParamArray kids() As String) As String
-        Return "<" & ResourceStrings.rt(id) & attrs & ">" & String.Join("", kids) & "</" & ResourceStrings.rt(id) & ">"
+        Return "<" & ResourceStrings.GetString(id) & attrs & ">" & String.Join("", kids) & "</" & ResourceStrings.GetString(id) & ">"
     End Function
 
     ' A LeafSpan per start: -1 is a span over DataStream.NullSource (empty path), 60 runs past the file end.
@@ -60,15 +60,15 @@ Public Class LayoutParserTests
             Assert.Equal(24L, Assert.IsType(Of StrideSet)(Load(images, E(-6200478, A(-6200146, 2), Kids(f, 0, 8, 16)))).Capacity)
             Assert.Equal(24L, Assert.IsType(Of MirroredSet)(Load(images, E(-6200432, A(-6200146, 2), Kids(f, 0, 8, 16, 24)))).Capacity)
             Assert.Equal(24L, Assert.IsType(Of ParityGroup)(Load(images, E(-6200444, A(-6200146, 2), Kids(f, 0, 8, 16, 24, 32)))).Capacity)
-            Assert.Equal(12L, Assert.IsType(Of NearPromiseSet)(Load(images, E(-6200710, A(-6200146, 2) & A(-6199483, ResourceStrings.rt(-6199368)), Kids(f, 0, 8, 16)))).Capacity)
+            Assert.Equal(12L, Assert.IsType(Of NearPromiseSet)(Load(images, E(-6200710, A(-6200146, 2) & A(-6199483, ResourceStrings.GetString(-6199368)), Kids(f, 0, 8, 16)))).Capacity)
             ' A LeafSpan without length takes the image from its start on; the start shifts the reads.
-            Dim leaf As TreeNode = Load(images, "<" & ResourceStrings.rt(-6200912) & A(-6200923, f) & A(-6200934, 5) & "/>")
+            Dim leaf As TreeNode = Load(images, "<" & ResourceStrings.GetString(-6200912) & A(-6200923, f) & A(-6200934, 5) & "/>")
             Assert.Equal(59L, Assert.IsType(Of LeafSpan)(leaf).Capacity)
             Assert.Equal(7, Read(leaf, 2))
             ' Every kind name of a StripeSet; without map rows it has no capacity.
             Dim names As New Dictionary(Of Integer, CI) From {{-6201091, CI.MIRROR}, {-6197097, CI.RAID0}, {-6201104, CI.RAID5}, {-6199623, CI.RAID6}}
             For Each kv In names
-                Dim s As StripeSet = Assert.IsType(Of StripeSet)(Load(images, E(-6197964, A(-6201205, 6) & A(-6196367, ResourceStrings.rt(kv.Key)), Kids(f, 0, 8))))
+                Dim s As StripeSet = Assert.IsType(Of StripeSet)(Load(images, E(-6197964, A(-6201205, 6) & A(-6196367, ResourceStrings.GetString(kv.Key)), Kids(f, 0, 8))))
                 Assert.Equal(kv.Value, s.GetKind())
                 Assert.Equal(6, s.GetCount())
                 Assert.Equal(0L, s.Capacity)
@@ -99,7 +99,7 @@ Public Class LayoutParserTests
             ' Block size 2, skew 1, 4 members: acc 17 is row 2, parity on member 2, data on member 3.
             Dim attrs As String = A(-6200146, 2) & A(-6199636, 1)
             Assert.Equal(29, Read(Load(images, E(-6200432, attrs, Kids(f, 0, 8, 16, 24))), 17))
-            Assert.Equal(13, Read(Load(images, E(-6200432, attrs & A(-6199483, ResourceStrings.rt(-6199728)), Kids(f, 0, 8, 16, 24))), 17))
+            Assert.Equal(13, Read(Load(images, E(-6200432, attrs & A(-6199483, ResourceStrings.GetString(-6199728)), Kids(f, 0, 8, 16, 24))), 17))
             Assert.Equal(5 Xor 13 Xor 21, Read(Load(images, E(-6200432, attrs, Kids(f, 0, 8, 16, -1))), 17))
             Assert.Equal(-1, Read(Load(images, E(-6200432, attrs, Kids(f, 0, -1, 16, -1))), 17))
         End Using
@@ -112,7 +112,7 @@ Public Class LayoutParserTests
             ' Block size 2, skew 1, 5 members: acc 15 is row 2, parity 2, read drive 1, data on member 3.
             Dim attrs As String = A(-6200146, 2) & A(-6199636, 1)
             Assert.Equal(29, Read(Load(images, E(-6200444, attrs, Kids(f, 0, 8, 16, 24, 32))), 15))
-            Assert.Equal(37, Read(Load(images, E(-6200444, attrs & A(-6199483, ResourceStrings.rt(-6199728)), Kids(f, 0, 8, 16, 24, 32))), 15))
+            Assert.Equal(37, Read(Load(images, E(-6200444, attrs & A(-6199483, ResourceStrings.GetString(-6199728)), Kids(f, 0, 8, 16, 24, 32))), 15))
             ' Member 3 starts at block 60, so member offset 5 is past the end of the file.
             Dim shortTop As TreeNode = Load(images, E(-6200444, attrs, Kids(f, 0, 8, 16, 60, 32)))
             Assert.Equal(5 Xor 21 Xor 37, Read(shortTop, 15))
@@ -120,7 +120,7 @@ Public Class LayoutParserTests
             Dim shortBottom As TreeNode = Load(images, E(-6200444, attrs & A(-6200343, "bottom"), Kids(f, 0, 8, 16, 60, 32)))
             Assert.Equal(5 Xor 13 Xor 37, Read(shortBottom, 15))
             ' Mirror-first maps acc 17 onto member 3 and never rebuilds.
-            Dim mirrorFirst As TreeNode = Load(images, E(-6200444, attrs & A(-6200328, ResourceStrings.rt(-6201015)), Kids(f, 0, 8, 16, 60, 32)))
+            Dim mirrorFirst As TreeNode = Load(images, E(-6200444, attrs & A(-6200328, ResourceStrings.GetString(-6201015)), Kids(f, 0, 8, 16, 60, 32)))
             Assert.Equal(-1, Read(mirrorFirst, 17))
         End Using
     End Sub
@@ -130,11 +130,11 @@ Public Class LayoutParserTests
         Using images As New TestImages
             Dim f As String = Image(images)
             ' Near, 3 members, span 2: sector 2 is member 1 row 1; sector 4 is member 2 row 2, then member 0 row 3.
-            Dim near As TreeNode = Load(images, E(-6200710, A(-6200146, 2) & A(-6199483, ResourceStrings.rt(-6199368)), Kids(f, 0, 8, -1)))
+            Dim near As TreeNode = Load(images, E(-6200710, A(-6200146, 2) & A(-6199483, ResourceStrings.GetString(-6199368)), Kids(f, 0, 8, -1)))
             Assert.Equal(11, Read(near, 5))
             Assert.Equal(7, Read(near, 9))
             ' Promise, distance 1, 4 members: sector 6 is member 2 row 2, then member 3 row 3.
-            Dim promise As TreeNode = Load(images, E(-6200710, A(-6200146, 2) & A(-6199483, ResourceStrings.rt(-6200723)) & A(-6199329, 1), Kids(f, 0, 8, 60, 24)))
+            Dim promise As TreeNode = Load(images, E(-6200710, A(-6200146, 2) & A(-6199483, ResourceStrings.GetString(-6200723)) & A(-6199329, 1), Kids(f, 0, 8, 60, 24)))
             Assert.Equal(13, Read(promise, 11))
             Assert.Equal(31, Read(promise, 13))
         End Using
@@ -237,10 +237,10 @@ Public Class LayoutParserTests
             End Using
             Dim doc As New System.Xml.XmlDocument()
             doc.LoadXml(text.ToString())
-            Assert.Equal(ResourceStrings.rt(-6200862), doc.DocumentElement.Name)
+            Assert.Equal(ResourceStrings.GetString(-6200862), doc.DocumentElement.Name)
             ' FallbackSet writes no element of its own, only its two children.
             Dim written As String() = doc.DocumentElement.ChildNodes.Cast(Of System.Xml.XmlNode)().Select(Function(n) n.Name).ToArray()
-            Assert.Equal({-6194237, -6194657, -6199680, -6199546, -6201185, -6194680, -6200249, -6200912, -6200912}.Select(Function(id) ResourceStrings.rt(id)).ToArray(), written)
+            Assert.Equal({-6194237, -6194657, -6199680, -6199546, -6201185, -6194680, -6200249, -6200912, -6200912}.Select(Function(id) ResourceStrings.GetString(id)).ToArray(), written)
         End Using
     End Sub
 
@@ -267,7 +267,7 @@ Public Class LayoutParserTests
     Public Sub MalformedLayoutsThrow()
         Using images As New TestImages
             Dim f As String = Image(images)
-            Dim near As String = A(-6200146, 2) & A(-6199483, ResourceStrings.rt(-6200723))
+            Dim near As String = A(-6200146, 2) & A(-6199483, ResourceStrings.GetString(-6200723))
             Dim cases As New Dictionary(Of String, Integer) From {
                 {E(-6200478, "", Kids(f, 0, 8)), -6200490},
                 {E(-6200478, A(-6200146, 2), Kids(f, 0)), -6200397},
@@ -277,11 +277,11 @@ Public Class LayoutParserTests
                 {E(-6200444, A(-6200146, 2) & A(-6199636, -1), Kids(f, 0, 8, 16, 24)), -6200817},
                 {E(-6200710, near, Kids(f, 0, 8, 16)), -6200586},
                 {E(-6200710, A(-6200146, 2), Kids(f, 0, 8, 16)), -6200681},
-                {E(-6197964, A(-6201205, 0) & A(-6196367, ResourceStrings.rt(-6197097)), Kids(f, 0)), -6197984},
+                {E(-6197964, A(-6201205, 0) & A(-6196367, ResourceStrings.GetString(-6197097)), Kids(f, 0)), -6197984},
                 {E(-6200862, "", Kids(f, 0)(0), "<unknown/>"), -6197833}}
             For Each c In cases
                 Dim ex As Exception = Assert.Throws(Of Exception)(Sub() Load(images, c.Key))
-                Assert.Equal(ResourceStrings.rt(c.Value), ex.Message)
+                Assert.Equal(ResourceStrings.GetString(c.Value), ex.Message)
             Next
         End Using
     End Sub
