@@ -496,7 +496,7 @@ Friend Module InteropUtilities
             form.Opacity = 0.1
         End If
 
-        fadingForms.Add5(form)
+        fadingForms.Add(form)
         AddHandler form.Disposed, Sub() fadingForms.Remove(form)
 
     End Sub
@@ -616,7 +616,7 @@ Friend Module InteropUtilities
             If data.Length + 32 > zeroBuffer.Length Then
                 ReDim zeroBuffer(data.Length + 32)
             End If
-            Return NativeBuffers.tn(data, zeroBuffer, New UIntPtr(CULng(data.Length))) = 0
+            Return NativeBuffers.memcmp(data, zeroBuffer, New UIntPtr(CULng(data.Length))) = 0
         End SyncLock
 
     End Function
@@ -655,11 +655,11 @@ Friend Module InteropUtilities
     Friend Sub RunSelfTests()
 
         Dim testSet As New LookupSet(Of Integer)()
-        testSet.Add5(1)
+        testSet.Add(1)
         Trace.Assert(testSet.Contains(1))
         Trace.Assert(testSet.Contains(1))
         Trace.Assert(testSet.Count = 1)
-        testSet.Add5(2)
+        testSet.Add(2)
         Trace.Assert(testSet.Count = 2)
         Trace.Assert(testSet.Contains(2))
         testSet.Remove(1)
@@ -672,12 +672,12 @@ Friend Module InteropUtilities
         Dim chars() As Char
         chars = System.IO.Path.GetInvalidFileNameChars
         For Each fileChar As Char In chars
-            invalidChars.Add5(fileChar)
+            invalidChars.Add(fileChar)
         Next
         chars = System.IO.Path.GetInvalidPathChars
         For Each pathChar As Char In chars
             If invalidChars.Contains(pathChar) Then Continue For
-            invalidChars.Add5(pathChar)
+            invalidChars.Add(pathChar)
         Next
         Trace.Assert(invalidChars.Contains("\"c))
         Trace.Assert(invalidChars.Contains("*"c))
@@ -763,7 +763,7 @@ Friend Module InteropUtilities
         ''' A duplicate key throws from SortedDictionary.Add. After OutOfMemoryException the add is
         ''' retried once after a full collection.
         ''' </summary>
-        Friend Sub Add2(ByVal key As T)
+        Friend Sub Add(ByVal key As T)
             Try
                 items.Add(key, 0)
             Catch ex As OutOfMemoryException
@@ -796,7 +796,7 @@ Friend Module InteropUtilities
             Return False
         End Function
 
-        Friend Sub Add3(ByVal key As T)
+        Friend Sub Add(ByVal key As T)
 
             If dictionaries.Count = 0 Then dictionaries.Add(New Dictionary(Of T, Integer))
             ' The duplicate check covers all chunks, so a key is stored at most once and
@@ -900,7 +900,7 @@ Friend Module InteropUtilities
         Private items As New SortedList(Of T, Integer)
         Private growthStep As Integer = 64
 
-        Friend Sub Add4(ByVal item As T)
+        Friend Sub Add(ByVal item As T)
             ' Duplicate items are ignored silently.
             If items.ContainsKey(item) = False Then
                 ' Capacity grows by the larger of 20% and growthStep. A capacity of 1000 becomes
@@ -937,7 +937,7 @@ Friend Module InteropUtilities
         Friend Sub SetItem(ByVal index As Integer, ByVal value As T)
             ' Keys are read-only: the item goes and the value takes its own sorted place.
             items.RemoveAt(index)
-            Add4(value)
+            Add(value)
         End Sub
 
         Friend Sub Remove(ByVal item As T)
@@ -973,7 +973,7 @@ Friend Module InteropUtilities
         ''' <summary>
         ''' Returns False and leaves the set unchanged when item is already present.
         ''' </summary>
-        Public Function Add5(ByVal item As T) As Boolean
+        Public Function Add(ByVal item As T) As Boolean
             If items.ContainsKey(item) Then
                 Return False
             End If

@@ -138,7 +138,7 @@ End Module
 Friend Module NativeBuffers
 
     <DllImport("msvcrt.dll", EntryPoint:="memcmp", CallingConvention:=CallingConvention.Cdecl)>
-    Friend Function tn(ByVal first() As Byte, ByVal second() As Byte, ByVal count As UIntPtr) As Integer
+    Friend Function memcmp(ByVal first() As Byte, ByVal second() As Byte, ByVal count As UIntPtr) As Integer
     End Function
 
 End Module

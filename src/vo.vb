@@ -273,13 +273,13 @@ Module ScanModule
             ' This rejects spans larger than 2^41 sectors.
             If (EndSector - Start) > 2199023255552D Then Return False
             Dim o As New InteropUtilities.LookupSet(Of String)()
-            o.Add5(ResourceStrings.GetString(-6197264))
-            o.Add5(ResourceStrings.GetString(-6197307))
-            o.Add5(ResourceStrings.GetString(-6197734))
-            o.Add5(ResourceStrings.GetString(-6197649))
-            o.Add5(ResourceStrings.GetString(-6197692))
-            o.Add5(ResourceStrings.GetString(-6197607))
-            o.Add5(ResourceStrings.GetString(-6197522))
+            o.Add(ResourceStrings.GetString(-6197264))
+            o.Add(ResourceStrings.GetString(-6197307))
+            o.Add(ResourceStrings.GetString(-6197734))
+            o.Add(ResourceStrings.GetString(-6197649))
+            o.Add(ResourceStrings.GetString(-6197692))
+            o.Add(ResourceStrings.GetString(-6197607))
+            o.Add(ResourceStrings.GetString(-6197522))
 
             Try
                 ' Guid.ToString gives lowercase hex, so the set must hold uppercase strings to
@@ -294,9 +294,9 @@ Module ScanModule
         Friend Function HasKnownGuidPair() As Boolean
             Try
                 Dim o As New InteropUtilities.LookupSet(Of String)
-                o.Add5(ResourceStrings.GetString(-6197734))
-                o.Add5(ResourceStrings.GetString(-6197607))
-                o.Add5(ResourceStrings.GetString(-6197522))
+                o.Add(ResourceStrings.GetString(-6197734))
+                o.Add(ResourceStrings.GetString(-6197607))
+                o.Add(ResourceStrings.GetString(-6197522))
                 If HasKnownGuid() AndAlso (o.Contains(New Guid(TypeGuid).ToString.ToUpper)) Then Return True
                 Return False
             Catch

@@ -209,7 +209,7 @@ Public Class SmallPartsTests
     Public Sub SortedCollectionSetItemReplacesTheItemInOrder()
         Dim items As New InteropUtilities.SortedCollection(Of Integer)
         For Each item As Integer In {30, 10, 20}
-            items.Add4(item)
+            items.Add(item)
         Next
         items.SetItem(0, 25)
         Dim copy(items.Count() - 1) As Integer
