@@ -1,7 +1,7 @@
 <Global.System.CodeDom.Compiler.GeneratedCode("System.Resources.Tools.StronglyTypedResourceBuilder", "4.0.0.0"), _
  Global.Microsoft.VisualBasic.HideModuleName(), _
  Global.System.Diagnostics.DebuggerNonUserCode()> _
-Friend Module Resources2
+Friend Module Resources
 
     Private resourceMan As Global.System.Resources.ResourceManager
 
@@ -11,7 +11,7 @@ Friend Module Resources2
         ' Created on first request and reused afterwards, so every lookup shares one manager and
         ' its cache.
         If Object.ReferenceEquals(resourceMan, Nothing) Then
-            Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager(ResourceStrings.GetString(-6197403), GetType(Resources2).Assembly)
+            Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager(ResourceStrings.GetString(-6197403), GetType(Resources).Assembly)
             resourceMan = temp
         End If
         Return resourceMan
