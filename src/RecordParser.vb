@@ -325,11 +325,11 @@ Friend Module RecordParser
                     owner = DataStream.NullSource
                 End Try
 
-                Dim start As Long = info.Size
-                Dim length As Long = info.Offset
+                Dim start As Long = info.Start
+                Dim length As Long = info.Length
                 start += owner.LogicalStart
-                Dim order As Long = Math.Max(info.Rank, info.Timestamp)
-                Dim table As String = info.Path
+                Dim order As Long = Math.Max(info.Rank, info.VolumeOffset)
+                Dim table As String = info.ComponentKey
 
                 If Not spans.ContainsKey(table) Then spans.Add(table, New SortedList(Of Long, LayoutParser.LeafSpan))
 
@@ -352,13 +352,13 @@ Friend Module RecordParser
 
                     Select Case header.Kind
                         Case 1
-                            node = New LayoutParser.StrideSet(header.Position, ResourceStrings.GetString(-6198185) & key)
+                            node = New LayoutParser.StrideSet(header.StripeSize, ResourceStrings.GetString(-6198185) & key)
 
                         Case 2
                             node = New LayoutParser.SeriesNode(ResourceStrings.GetString(-6198086) & key)
 
                         Case 3
-                            node = New LayoutParser.MirroredSet(header.Position, header.EntryCount - 1, header.EntryCount - 1, LayoutParser.Timing.Sync, 1, 1, ResourceStrings.GetString(-6198113) & key)
+                            node = New LayoutParser.MirroredSet(header.StripeSize, header.EntryCount - 1, header.EntryCount - 1, LayoutParser.Timing.Sync, 1, 1, ResourceStrings.GetString(-6198113) & key)
 
                     End Select
 
@@ -367,7 +367,7 @@ Friend Module RecordParser
                             node.AddChild(table.Values(c))
                         Next
 
-                        Dim label As String = groups.Values(n).Label
+                        Dim label As String = groups.Values(n).VolumeKey
                         If Not layouts.ContainsKey(label) Then layouts.Add(label, New List(Of LayoutParser.TreeNode))
 
                         layouts.Item(label).Add(node)
@@ -478,10 +478,10 @@ Friend Module RecordParser
     ''' </summary>
     ''' <remarks></remarks>
     Private NotInheritable Class EntryInfo
-        Friend Path As String
-        Friend Size As Long
-        Friend Timestamp As Long
-        Friend Offset As Long
+        Friend ComponentKey As String
+        Friend Start As Long
+        Friend VolumeOffset As Long
+        Friend Length As Long
         Friend GuidKey As String
         Friend Rank As Long
 
@@ -489,12 +489,12 @@ Friend Module RecordParser
             Dim index As Integer = 0
             index += 4
             index += 8
-            Size = CLng(InteropUtilities.SwapUInt64Endian(BitConverter.ToUInt64(entry.Data, index)))
+            Start = CLng(InteropUtilities.SwapUInt64Endian(BitConverter.ToUInt64(entry.Data, index)))
             index += 8
-            Timestamp = CLng(InteropUtilities.SwapUInt64Endian(BitConverter.ToUInt64(entry.Data, index)))
+            VolumeOffset = CLng(InteropUtilities.SwapUInt64Endian(BitConverter.ToUInt64(entry.Data, index)))
             index += 8
-            Offset = ReadPackedLong(entry.Data, index)
-            Path = ReadPackedHex(entry.Data, index)
+            Length = ReadPackedLong(entry.Data, index)
+            ComponentKey = ReadPackedHex(entry.Data, index)
             GuidKey = ReadPackedHex(entry.Data, index)
             Rank = ReadPackedUInt(entry.Data, index)
         End Sub
@@ -612,10 +612,10 @@ Friend Module RecordParser
     ''' </summary>
     ''' <remarks></remarks>
     Private NotInheritable Class GroupHeader
-        Friend Label As String
+        Friend VolumeKey As String
         Friend Kind As Byte
         Friend EntryCount As UInteger
-        Friend Position As Long
+        Friend StripeSize As Long
         Friend Flags As UInteger
 
         Public Sub New(ByVal entry As RawEntry)
@@ -627,9 +627,9 @@ Friend Module RecordParser
             EntryCount = ReadPackedUInt(entry.Data, index)
             index += 8
             index += 8
-            Label = ReadPackedHex(entry.Data, index)
+            VolumeKey = ReadPackedHex(entry.Data, index)
             index += 1
-            Position = ReadPackedUInt(entry.Data, index)
+            StripeSize = ReadPackedUInt(entry.Data, index)
             Flags = ReadPackedUInt(entry.Data, index)
         End Sub
     End Class
