@@ -16,20 +16,20 @@ Partial Class frmChooseMgmtField
     'NOTE: The following procedure is required by the Windows Form Designer
     <System.Diagnostics.DebuggerStepThrough()> _
     Private Sub InitializeComponent()
-        Me.label_de = New System.Windows.Forms.Label()
+        Me.lblPrompt = New System.Windows.Forms.Label()
         Me.lstFields = New System.Windows.Forms.ListBox()
-        Me.label_ee = New System.Windows.Forms.Label()
+        Me.lblHint = New System.Windows.Forms.Label()
         Me.btnSave = New System.Windows.Forms.Button()
         Me.btnCancel = New System.Windows.Forms.Button()
         Me.SuspendLayout()
         '
-        'label_de
+        'lblPrompt
         '
-        Me.label_de.Location = New System.Drawing.Point(12, 9)
-        Me.label_de.Name = "label_de"
-        Me.label_de.Size = New System.Drawing.Size(260, 20)
-        Me.label_de.TabIndex = 0
-        Me.label_de.Text = "Choose the field that identifies the evidence:"
+        Me.lblPrompt.Location = New System.Drawing.Point(12, 9)
+        Me.lblPrompt.Name = "lblPrompt"
+        Me.lblPrompt.Size = New System.Drawing.Size(260, 20)
+        Me.lblPrompt.TabIndex = 0
+        Me.lblPrompt.Text = "Choose the field that identifies the evidence:"
         '
         'lstFields
         '
@@ -39,13 +39,13 @@ Partial Class frmChooseMgmtField
         Me.lstFields.Size = New System.Drawing.Size(260, 134)
         Me.lstFields.TabIndex = 1
         '
-        'label_ee
+        'lblHint
         '
-        Me.label_ee.Location = New System.Drawing.Point(12, 172)
-        Me.label_ee.Name = "label_ee"
-        Me.label_ee.Size = New System.Drawing.Size(260, 20)
-        Me.label_ee.TabIndex = 2
-        Me.label_ee.Text = "Save keeps the selected field."
+        Me.lblHint.Location = New System.Drawing.Point(12, 172)
+        Me.lblHint.Name = "lblHint"
+        Me.lblHint.Size = New System.Drawing.Size(260, 20)
+        Me.lblHint.TabIndex = 2
+        Me.lblHint.Text = "Save keeps the selected field."
         '
         'btnSave
         '
@@ -72,9 +72,9 @@ Partial Class frmChooseMgmtField
         Me.ClientSize = New System.Drawing.Size(284, 233)
         Me.Controls.Add(Me.btnCancel)
         Me.Controls.Add(Me.btnSave)
-        Me.Controls.Add(Me.label_ee)
+        Me.Controls.Add(Me.lblHint)
         Me.Controls.Add(Me.lstFields)
-        Me.Controls.Add(Me.label_de)
+        Me.Controls.Add(Me.lblPrompt)
         Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedDialog
         Me.MaximizeBox = False
         Me.MinimizeBox = False
@@ -89,6 +89,6 @@ Partial Class frmChooseMgmtField
     Friend WithEvents btnSave As System.Windows.Forms.Button
     Friend WithEvents btnCancel As System.Windows.Forms.Button
     Friend WithEvents lstFields As System.Windows.Forms.ListBox
-    Friend WithEvents label_de As System.Windows.Forms.Label
-    Friend WithEvents label_ee As System.Windows.Forms.Label
+    Friend WithEvents lblPrompt As System.Windows.Forms.Label
+    Friend WithEvents lblHint As System.Windows.Forms.Label
 End Class
