@@ -353,7 +353,7 @@ Friend Module DataStream
             End Try
         End Function
 
-        Friend Function ContainsByte(ByVal source As DataSource) As Boolean
+        Friend Function IsSameDisk(ByVal source As DataSource) As Boolean
             Return TypeOf source Is BlockDevice AndAlso source.GetName = GetName
         End Function
 
@@ -372,7 +372,7 @@ Friend Module DataStream
             Dim names As New List(Of String)
             For Each entry As DataSource In EntryCatalog.Entries
                 Dim other As BlockDevice = TryCast(entry, BlockDevice)
-                If other Is Nothing OrElse ContainsByte(other) Then Continue For
+                If other Is Nothing OrElse IsSameDisk(other) Then Continue For
                 If other.DiskSignature() = signature Then names.Add(other.Name())
             Next
             Return String.Join(", ", names)
@@ -386,7 +386,7 @@ Friend Module DataStream
             If String.IsNullOrEmpty(systemDrive) Then Return String.Empty
             Try
                 Using volume As New DiskDrive(systemDrive.Substring(0, 1))
-                    If ContainsByte(volume.getDisk()) Then Return volume.Name()
+                    If IsSameDisk(volume.getDisk()) Then Return volume.Name()
                 End Using
             Catch ex As Exception
                 ErrorReporter.LogException(ex)

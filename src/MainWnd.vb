@@ -148,7 +148,7 @@ Public Class MainWnd
                     For Each anExtent As LayoutParser.LeafSpan In diskExtents
 
                         ' Each extent on the selected device adds its own row.
-                        If SurfaceScanner._device.ContainsByte(anExtent._inner) Then
+                        If SurfaceScanner._device.IsSameDisk(anExtent._inner) Then
 
                             lvItem = New ListViewItem()
                             lvItem.Text = VolInfo.Name()

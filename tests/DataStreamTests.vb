@@ -98,9 +98,9 @@ Public Class DataStreamTests
             Using volume As New DataStream.DiskDrive("E")
                 Dim disk As DataStream.BlockDevice = volume.getDisk()
                 Assert.Equal(holder.GetName, disk.GetName)
-                Assert.True(holder.ContainsByte(disk))
-                Assert.False(other.ContainsByte(disk))
-                Assert.False(holder.ContainsByte(New DataStream.ItemTag(holder.GetName)))
+                Assert.True(holder.IsSameDisk(disk))
+                Assert.False(other.IsSameDisk(disk))
+                Assert.False(holder.IsSameDisk(New DataStream.ItemTag(holder.GetName)))
             End Using
         End Using
     End Sub
