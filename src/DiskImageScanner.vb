@@ -579,9 +579,7 @@ Module DiskImageScanner
 
                 node.SetCaption(caption)
                 node.SetKind(DataStream.EntryKind.Composite)
-                ' DirectCast throws InvalidCastException if the node does not derive from
-                ' DataSource.
-                MapData.Add(DirectCast(node, DataStream.DataSource))
+                MapData.Add(node)
             End If
             members = Nothing
         Next

@@ -35,7 +35,7 @@ Public Class MainWnd
         EntryCatalog.PopulateDrives(False)
 
         For Each volInfo As DataStream.DataSource In EntryCatalog.Entries
-            DiskList.Add(CType(CObj(volInfo), DataStream.BlockDevice))
+            DiskList.Add(CType(volInfo, DataStream.BlockDevice))
         Next
 
         ComboDisks.Items.Clear()
