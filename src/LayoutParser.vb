@@ -689,10 +689,10 @@ Module LayoutParser
 
 			Dim i As Integer
 
-			Dim mint(_children.Count - 1) As DataStream.DataBlock
+			Dim memberBlocks(_children.Count - 1) As DataStream.DataBlock
 
-			For i = LBound(mint) To UBound(mint)
-				mint(i) = DataStream.EmptyBlock
+			For i = LBound(memberBlocks) To UBound(memberBlocks)
+				memberBlocks(i) = DataStream.EmptyBlock
 			Next
 
 			' Every other member, the parity member included, must read successfully. A second
@@ -700,7 +700,7 @@ Module LayoutParser
 			For i = 0 To _children.Count - 1
 				If i <> mapindex Then
 					If Not _children(i). _
-						TryGetBlock(adjacc, mint(i)) Then Return False
+						TryGetBlock(adjacc, memberBlocks(i)) Then Return False
 				End If
 			Next
 
@@ -710,7 +710,7 @@ Module LayoutParser
 				Dim s As Integer
 				For s = 0 To 511
 					outbuf.Data(s) = _
-						outbuf.Data(s) Xor mint(i).Data(s)
+						outbuf.Data(s) Xor memberBlocks(i).Data(s)
 				Next
 			Next
 
@@ -1272,10 +1272,10 @@ Module LayoutParser
 
 			Dim i As Integer
 
-			Dim mint(_children.Count - 1) As DataStream.DataBlock
+			Dim memberBlocks(_children.Count - 1) As DataStream.DataBlock
 
-			For i = LBound(mint) To UBound(mint)
-				mint(i) = DataStream.EmptyBlock
+			For i = LBound(memberBlocks) To UBound(memberBlocks)
+				memberBlocks(i) = DataStream.EmptyBlock
 			Next
 
 			' The rebuild XORs every member except the target and one parity slot. It therefore
@@ -1291,7 +1291,7 @@ Module LayoutParser
 
 			For i = 0 To _children.Count - 1
 				If (i <> mapindex And i <> skipIndex) AndAlso _
-					Not _children(i).TryGetBlock(adjacc, mint(i)) Then Return False
+					Not _children(i).TryGetBlock(adjacc, memberBlocks(i)) Then Return False
 			Next
 
 			outbuf = New DataStream.DataBlock
@@ -1300,7 +1300,7 @@ Module LayoutParser
 				Dim s As Integer
 				For s = 0 To 511
 					outbuf.Data(s) = _
-						outbuf.Data(s) Xor mint(i).Data(s)
+						outbuf.Data(s) Xor memberBlocks(i).Data(s)
 				Next
 			Next
 
@@ -1963,8 +1963,8 @@ Module LayoutParser
 					' The rebuild XORs every other slot of the cylinder. An empty slot or failed
 					' read besides the target returns False, so one loss per cylinder is
 					' tolerated.
-					Dim q As New DataStream.DataBlock
-					Dim mint As DataStream.DataBlock = DataStream.EmptyBlock
+					Dim rebuilt As New DataStream.DataBlock
+					Dim memberBlock As DataStream.DataBlock = DataStream.EmptyBlock
 					For t = 0 To CInt(_channels - 1)
 						If t <> x_row Then
 							Dim t2 As Integer = _slots(CInt(y))(t)
@@ -1975,22 +1975,22 @@ Module LayoutParser
 
 							TagPacking.UnpackTag(t2, channel, cylinder)
 
-							Dim catch1 As Long = _
+							Dim memberAcc As Long = _
 								cylinder * 1024 * 512 + _
 								264192 + 512 * x + physical_shift
 
 							If Not _children(channel) _
-								.TryGetBlock(catch1, mint) Then Return False
+								.TryGetBlock(memberAcc, memberBlock) Then Return False
 
 							Dim s As Integer
 							For s = 0 To 511
-								q.Data(s) = _
-									q.Data(s) Xor mint.Data(s)
+								rebuilt.Data(s) = _
+									rebuilt.Data(s) Xor memberBlock.Data(s)
 							Next
 						End If
 					Next
 
-					outbuf = q
+					outbuf = rebuilt
 					Return True
 
 
