@@ -300,11 +300,11 @@ Module DiskImageScanner
             If members.ContainsKey(k) Then
                 ' A zero length means each member is taken whole, from offset 0 to its capacity.
                 If Not (position = 0) Then
-                    node.AddChild(New LayoutParser.LeafSpan(arraysByKey(key)(k)._startOffset, position, arraysByKey(key)(k)._source, String.Format(ResourceStrings.GetString(-6194940), k)))
-                    ErrorReporter.LogFormat(ResourceStrings.GetString(-6194839), k, position, arraysByKey(key)(k)._startOffset, arraysByKey(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    node.AddChild(New LayoutParser.LeafSpan(members(k)._startOffset, position, members(k)._source, String.Format(ResourceStrings.GetString(-6194940), k)))
+                    ErrorReporter.LogFormat(ResourceStrings.GetString(-6194839), k, position, members(k)._startOffset, members(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 Else
-                    node.AddChild(New LayoutParser.LeafSpan(0, arraysByKey(key)(k)._source.Capacity(), arraysByKey(key)(k)._source, String.Format(ResourceStrings.GetString(-6194940), k)))
-                    ErrorReporter.LogFormat(ResourceStrings.GetString(-6194758), k, arraysByKey(key)(k)._source.Capacity(), 0, arraysByKey(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    node.AddChild(New LayoutParser.LeafSpan(0, members(k)._source.Capacity(), members(k)._source, String.Format(ResourceStrings.GetString(-6194940), k)))
+                    ErrorReporter.LogFormat(ResourceStrings.GetString(-6194758), k, members(k)._source.Capacity(), 0, members(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 End If
             Else
                 ' A single missing member discards the whole array here, unlike the builders that
@@ -336,7 +336,7 @@ Module DiskImageScanner
 
         For k As Integer = 0 To members.Values(0)._memberCount - 1
             If members.ContainsKey(k) Then
-                node.AddChild(New LayoutParser.LeafSpan(arraysByKey(key)(k)._startOffset, position, arraysByKey(key)(k)._source, ResourceStrings.GetString(-6194699) & k))
+                node.AddChild(New LayoutParser.LeafSpan(members(k)._startOffset, position, members(k)._source, ResourceStrings.GetString(-6194699) & k))
             Else
                 ' The placeholder keeps child k at member index k. It is counted in
                 ' missingCount, which the caller reports.
@@ -365,8 +365,8 @@ Module DiskImageScanner
 
         For k As Integer = 0 To members.Values(0)._memberCount - 1
             If members.ContainsKey(k) Then
-                node.AddChild(New LayoutParser.LeafSpan(arraysByKey(key)(k)._startOffset, position, arraysByKey(key)(k)._source, ResourceStrings.GetString(-6194750) & k))
-                ErrorReporter.LogFormat(ResourceStrings.GetString(-6195158), k, position, arraysByKey(key)(k)._startOffset, arraysByKey(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                node.AddChild(New LayoutParser.LeafSpan(members(k)._startOffset, position, members(k)._source, ResourceStrings.GetString(-6194750) & k))
+                ErrorReporter.LogFormat(ResourceStrings.GetString(-6195158), k, position, members(k)._startOffset, members(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
             Else
                 node.AddChild(New LayoutParser.LeafSpan(0, position, DataStream.NullSource, ResourceStrings.GetString(-6195073)))
                 missingCount += 1
@@ -384,7 +384,7 @@ Module DiskImageScanner
         For k As Integer = 0 To members.Values(0)._memberCount - 1
             If members.ContainsKey(k) Then
                 Dim length As Long = position
-                If position = 0 Then length = arraysByKey(key)(k)._source.Capacity()
+                If position = 0 Then length = members(k)._source.Capacity()
                 If members.Values(0)._chunkSize > 0 Then
                     ' The length is rounded down to a whole multiple of _chunkSize, and one more
                     ' multiple is dropped when it is already exact. Example: with 128, a length of
@@ -395,11 +395,11 @@ Module DiskImageScanner
                 End If
 
                 If position <> 0 Then
-                    node.AddChild(New LayoutParser.LeafSpan(arraysByKey(key)(k)._startOffset, length, arraysByKey(key)(k)._source, ResourceStrings.GetString(-6195012) & k))
-                    ErrorReporter.LogFormat(ResourceStrings.GetString(-6194839), k, length, arraysByKey(key)(k)._startOffset, arraysByKey(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    node.AddChild(New LayoutParser.LeafSpan(members(k)._startOffset, length, members(k)._source, ResourceStrings.GetString(-6195012) & k))
+                    ErrorReporter.LogFormat(ResourceStrings.GetString(-6194839), k, length, members(k)._startOffset, members(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 Else
-                    node.AddChild(New LayoutParser.LeafSpan(0, length, arraysByKey(key)(k)._source, ResourceStrings.GetString(-6195012) & k))
-                    ErrorReporter.LogFormat(ResourceStrings.GetString(-6194758), k, length, 0, arraysByKey(key)(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    node.AddChild(New LayoutParser.LeafSpan(0, length, members(k)._source, ResourceStrings.GetString(-6195012) & k))
+                    ErrorReporter.LogFormat(ResourceStrings.GetString(-6194758), k, length, 0, members(k)._source.DisplayText(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 End If
             Else
                 memberMissing = True
@@ -432,11 +432,11 @@ Module DiskImageScanner
         For k As Integer = 0 To members.Values(0)._memberCount - 1
             If members.ContainsKey(k) Then
                 If position <> 0 Then
-                    node.AddChild(New LayoutParser.LeafSpan(arraysByKey(key)(k)._startOffset, position, arraysByKey(key)(k)._source, ResourceStrings.GetString(-6194369) & k))
-                    ErrorReporter.LogFormat(ResourceStrings.GetString(-6194839), k, position, arraysByKey(key)(k)._startOffset, arraysByKey(key)(k)._source.GetName(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    node.AddChild(New LayoutParser.LeafSpan(members(k)._startOffset, position, members(k)._source, ResourceStrings.GetString(-6194369) & k))
+                    ErrorReporter.LogFormat(ResourceStrings.GetString(-6194839), k, position, members(k)._startOffset, members(k)._source.GetName(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 Else
-                    node.AddChild(New LayoutParser.LeafSpan(0, arraysByKey(key)(k)._source.Capacity(), arraysByKey(key)(k)._source, ResourceStrings.GetString(-6194369) & k))
-                    ErrorReporter.LogFormat(ResourceStrings.GetString(-6194758), k, arraysByKey(key)(k)._source.Capacity(), 0, arraysByKey(key)(k)._source.GetName(), Nothing, Nothing, Nothing, Nothing, Nothing)
+                    node.AddChild(New LayoutParser.LeafSpan(0, members(k)._source.Capacity(), members(k)._source, ResourceStrings.GetString(-6194369) & k))
+                    ErrorReporter.LogFormat(ResourceStrings.GetString(-6194758), k, members(k)._source.Capacity(), 0, members(k)._source.GetName(), Nothing, Nothing, Nothing, Nothing, Nothing)
                 End If
             Else
                 node.AddChild(New LayoutParser.LeafSpan(0, position, DataStream.NullSource, ResourceStrings.GetString(-6194395)))
